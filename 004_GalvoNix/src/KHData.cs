@@ -1,0 +1,801 @@
+using System;
+using System.Collections.Generic;
+using System.Data;
+using System.Data.SqlClient;
+using Microsoft.VisualBasic;
+using Microsoft.VisualBasic.CompilerServices;
+using Microsoft.Win32;
+namespace GalvoNix
+{
+	public partial class KHData : IDisposable
+	{
+		public KHData(bool bCheckForConsole)
+		{
+			moIsolationLevel = System.Data.IsolationLevel.ReadUncommitted;
+			mnCommandTimeout = 0;
+			msEvlavelUser = string.Empty;
+			msEvlavelPassword = string.Empty;
+			moExceptionList = new List<Exception>();
+			// INITIALIZE ERROR OBJECTS
+			ClearKHError();
+			msError = "";
+			// RETRIEVE EVLAVEL CONSOLE LOCATION
+			if (string.IsNullOrEmpty(msEvlavelConsole))
+			{
+				if (bCheckForConsole)
+				{
+					msEvlavelConsole = EvlavelConsole();
+					if (mnErrorCode != 0)
+					{
+						return;
+					}
+					if (string.IsNullOrEmpty(msEvlavelConsole))
+					{
+						msEvlavelConsole = "";
+						mnErrorCode = 3;
+						msError = "Cannot locate Console";
+					}
+				}
+			}
+			// RETRIEVE EVLAVEL EXECUTABLE PATH
+			if (string.IsNullOrEmpty(msExePath))
+			{
+				msExePath = EvlavelExePath();
+			}
+
+			if (mnErrorCode != 0)
+			{
+				return;
+			}
+			if (string.IsNullOrEmpty(msExePath))
+			{
+				msExePath = "";
+			}
+			if (Operators.CompareString(msExePath, "", false) == 0)
+			{
+				msEvlavelSAMIni = "";
+			}
+			else
+			{
+				if (string.IsNullOrEmpty(msEvlavelSAMIni))
+				{
+					msEvlavelSAMIni = msExePath;
+					if (Operators.CompareString(Strings.Right(msEvlavelSAMIni, 1), @"\", false) != 0)
+					{
+						msEvlavelSAMIni += @"\";
+					}
+					msEvlavelSAMIni += @"sam.ini";
+					if (!System.IO.File.Exists(msEvlavelSAMIni))
+					{
+						msEvlavelSAMIni = "";
+					}
+				}
+			}
+			mbWindowsLogon = false;
+			if (Operators.CompareString(msEvlavelSAMIni, "", false) == 0)
+			{
+				msEvlavelServer = "";
+				msGalvoNixbase = "";
+				msEvlavelPort = "";
+				msDocumentNamingMethod = "";
+				msIsolationLevel = "READ UNCOMMITTED";
+				mnCommandTimeout = 0;
+				mbWindowsLogon = false;
+			}
+			else
+			{
+				int nSize;
+				int nLength;
+				string lpSectionName;
+				string lpKeyName;
+				string lpDefault;
+				// READ SAM.INI FILE
+				if (string.IsNullOrEmpty(msDBType))
+				{
+					try
+					{
+						msDBType = Strings.Space(256);
+						nSize = 256;
+						lpSectionName = "database";
+						lpKeyName = "DBType";
+						lpDefault = "";
+						nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msDBType, nSize, ref msEvlavelSAMIni);
+						msDBType = Strings.Left(msDBType, nLength);
+					}
+					catch (Exception ex)
+					{
+						ProjectData.SetProjectError(ex);
+						Exception ex2 = ex;
+						msError = msError + "\r\n" + ex2.ToString() + " - " + ex2.Message;
+						msDBType = "";
+						ProjectData.ClearProjectError();
+						return;
+					}
+					if (string.IsNullOrEmpty(msDBType))
+					{
+						msDBType = "SQL";
+					}
+				}
+
+				bool bAzure;
+				if (string.IsNullOrEmpty(msDBType))
+				{
+					bAzure = false;
+				}
+				else
+				{
+					bAzure = (Operators.CompareString(msDBType, "SQL", false) != 0 | (Operators.CompareString(msDBType, "AzureSQL", false) == 0));
+				}
+				if (bAzure)
+				{
+					string sRestValue = string.Empty;
+					string sAzureServer = string.Empty;
+					string sAzurePort = string.Empty;
+					string sAzureDBName = string.Empty;
+					string sAzureDBUserName = string.Empty;
+					string sAzureDBUserPwd = string.Empty;
+					string sAzureHandler = string.Empty;
+					string sAzureEmailAddress = string.Empty;
+					if (msAzureMaster == null)
+					{
+						msAzureMaster = string.Empty;
+						try
+						{
+							sRestValue = Strings.Space(256);
+							nSize = 256;
+							lpDefault = "database";
+							lpSectionName = "RestAPI";
+							lpKeyName = "";
+							nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sRestValue, nSize, ref msEvlavelSAMIni);
+							sRestValue = Strings.Left(sRestValue, nLength);
+						}
+						catch (Exception ex3)
+						{
+							ProjectData.SetProjectError(ex3);
+							sRestValue = string.Empty;
+							ProjectData.ClearProjectError();
+						}
+						if (!string.IsNullOrEmpty(sRestValue))
+						{
+							msAzureMaster = KDEncryption.Decrypt(sRestValue);
+							try
+							{
+								sRestValue = Strings.Space(256);
+								nSize = 256;
+								lpKeyName = "database";
+								lpSectionName = "RestPort";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref sRestValue, nSize, ref msEvlavelSAMIni);
+								sRestValue = Strings.Left(sRestValue, nLength);
+							}
+							catch (Exception ex4)
+							{
+								ProjectData.SetProjectError(ex4);
+								sRestValue = string.Empty;
+								ProjectData.ClearProjectError();
+							}
+							if (!string.IsNullOrEmpty(sRestValue))
+							{
+								sRestValue = KDEncryption.Decrypt(sRestValue);
+								msAzureMaster = msAzureMaster + ":" + sRestValue;
+							}
+							msAzureMaster += "/";
+						}
+						if (!string.IsNullOrEmpty(msAzureMaster))
+						{
+							string sConnectionProvider = GetSQLConnectionProvider();
+							AzureAuthenticationEventHandler azureAuthenticationEvent = AzureAuthenticationEvent;
+							if (azureAuthenticationEvent != null)
+							{
+								azureAuthenticationEvent(msAzureMaster, sConnectionProvider, ref sAzureServer, ref sAzurePort, ref sAzureDBName, ref sAzureDBUserName, ref sAzureDBUserPwd, ref sAzureEmailAddress);
+							}
+							if (!string.IsNullOrEmpty(sAzureServer))
+							{
+								msAzureServer = sAzureServer;
+								if (Operators.CompareString(sAzurePort, string.Empty, false) != 0)
+								{
+									msAzurePort = sAzurePort;
+								}
+								if (!string.IsNullOrEmpty(sAzureDBName))
+								{
+									msAzureDBName = sAzureDBName;
+								}
+								if (!string.IsNullOrEmpty(sAzureDBUserName))
+								{
+									msAzureDBUserName = sAzureDBUserName;
+								}
+								if (!string.IsNullOrEmpty(sAzureDBUserPwd))
+								{
+									msAzureDBUserPwd = sAzureDBUserPwd;
+								}
+								if (!string.IsNullOrEmpty(sAzureEmailAddress))
+								{
+									msAzureEmailAddress = sAzureEmailAddress;
+								}
+								AzureHandlerEventHandler azureHandlerEvent = AzureHandlerEvent;
+								if (azureHandlerEvent != null)
+								{
+									azureHandlerEvent(sAzureEmailAddress, ref sAzureHandler);
+								}
+								if (!string.IsNullOrEmpty(sAzureHandler))
+								{
+									msAzureHandler = sAzureHandler;
+								}
+							}
+							else
+							{
+								msAzureMaster = string.Empty;
+							}
+						}
+					}
+					if (string.IsNullOrEmpty(msAzureServer))
+					{
+						SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check Azure Server");
+						if (string.IsNullOrEmpty(sAzureServer))
+						{
+							try
+							{
+								sAzureServer = Strings.Space(256);
+								nSize = 256;
+								lpDefault = "database";
+								lpSectionName = "AzureServer";
+								lpKeyName = "";
+								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sAzureServer, nSize, ref msEvlavelSAMIni);
+								sAzureServer = Strings.Left(sAzureServer, nLength);
+							}
+							catch (Exception ex5)
+							{
+								ProjectData.SetProjectError(ex5);
+								sAzureServer = string.Empty;
+								ProjectData.ClearProjectError();
+							}
+						}
+						if (!string.IsNullOrEmpty(sAzureServer))
+						{
+							msAzureServer = KDEncryption.Decrypt(sAzureServer);
+							msEvlavelServer = msAzureServer;
+						}
+					}
+					if (string.IsNullOrEmpty(msAzureDBName))
+					{
+						SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check Azure DB Name");
+						if (string.IsNullOrEmpty(sAzureDBName))
+						{
+							try
+							{
+								sAzureDBName = Strings.Space(256);
+								nSize = 256;
+								lpKeyName = "database";
+								lpSectionName = "AzureDBName";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref sAzureDBName, nSize, ref msEvlavelSAMIni);
+								sAzureDBName = Strings.Left(sAzureDBName, nLength);
+							}
+							catch (Exception ex6)
+							{
+								ProjectData.SetProjectError(ex6);
+								sAzureDBName = string.Empty;
+								ProjectData.ClearProjectError();
+							}
+						}
+						if (!string.IsNullOrEmpty(sAzureDBName))
+						{
+							msAzureDBName = KDEncryption.Decrypt(sAzureDBName);
+							msGalvoNixbase = msAzureDBName;
+						}
+					}
+					if (string.IsNullOrEmpty(msAzureDBUserName))
+					{
+						SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check Azure DB Username");
+						if (string.IsNullOrEmpty(sAzureDBUserName))
+						{
+							try
+							{
+								sAzureDBUserName = Strings.Space(256);
+								nSize = 256;
+								lpDefault = "database";
+								lpSectionName = "AzureDBUserName";
+								lpKeyName = "";
+								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sAzureDBUserName, nSize, ref msEvlavelSAMIni);
+								sAzureDBUserName = Strings.Left(sAzureDBUserName, nLength);
+							}
+							catch (Exception ex7)
+							{
+								ProjectData.SetProjectError(ex7);
+								sAzureDBUserName = string.Empty;
+								ProjectData.ClearProjectError();
+							}
+						}
+						if (!string.IsNullOrEmpty(sAzureDBUserName))
+						{
+							msAzureDBUserName = KDEncryption.Decrypt(sAzureDBUserName);
+						}
+					}
+					if (string.IsNullOrEmpty(msAzureDBUserPwd))
+					{
+						SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check Azure User Password");
+						if (string.IsNullOrEmpty(sAzureDBUserPwd))
+						{
+							try
+							{
+								sAzureDBUserPwd = Strings.Space(256);
+								nSize = 256;
+								lpDefault = "database";
+								lpSectionName = "AzureDBUserPwd";
+								lpKeyName = "";
+								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sAzureDBUserPwd, nSize, ref msEvlavelSAMIni);
+								sAzureDBUserPwd = Strings.Left(sAzureDBUserPwd, nLength);
+							}
+							catch (Exception ex8)
+							{
+								ProjectData.SetProjectError(ex8);
+								sAzureDBUserPwd = string.Empty;
+								ProjectData.ClearProjectError();
+							}
+						}
+						if (!string.IsNullOrEmpty(sAzureDBUserPwd))
+						{
+							msAzureDBUserPwd = KDEncryption.Decrypt(sAzureDBUserPwd);
+						}
+					}
+				}
+				else
+				{
+					string strValue = "0";
+					SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check Windows Logon Setting");
+					try
+					{
+						strValue = Strings.Space(256);
+						nSize = 256;
+						lpKeyName = "database";
+						lpSectionName = "WindowsLogon";
+						lpDefault = "";
+						nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref strValue, nSize, ref msEvlavelSAMIni);
+						strValue = Strings.Left(strValue, nLength);
+					}
+					catch (Exception ex9)
+					{
+						ProjectData.SetProjectError(ex9);
+						strValue = "0";
+						ProjectData.ClearProjectError();
+					}
+					if (Operators.CompareString(strValue, "1", false) == 0)
+					{
+						mbWindowsLogon = true;
+					}
+					SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check Evlavel User");
+					string sEvlavelUser;
+					try
+					{
+						sEvlavelUser = Strings.Space(256);
+						nSize = 256;
+						lpDefault = "database";
+						lpSectionName = "evlavel";
+						lpKeyName = "";
+						nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sEvlavelUser, nSize, ref msEvlavelSAMIni);
+						sEvlavelUser = Strings.Left(sEvlavelUser, nLength);
+					}
+					catch (Exception ex10)
+					{
+						ProjectData.SetProjectError(ex10);
+						sEvlavelUser = string.Empty;
+						ProjectData.ClearProjectError();
+					}
+					if (string.IsNullOrEmpty(sEvlavelUser))
+					{
+						msEvlavelUser = KDEncryption.Decrypt("");
+					}
+					else
+					{
+						msEvlavelUser = KDEncryption.Decrypt(sEvlavelUser);
+					}
+					SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Check TDF");
+					string sTdf;
+					try
+					{
+						sTdf = Strings.Space(256);
+						nSize = 256;
+						lpKeyName = "database";
+						lpSectionName = "tdf";
+						lpDefault = "";
+						nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref sTdf, nSize, ref msEvlavelSAMIni);
+						sTdf = Strings.Left(sTdf, nLength);
+					}
+					catch (Exception ex11)
+					{
+						ProjectData.SetProjectError(ex11);
+						sTdf = string.Empty;
+						ProjectData.ClearProjectError();
+					}
+					if (string.IsNullOrEmpty(sTdf))
+					{
+						msEvlavelPassword = KDEncryption.Decrypt("ENCRYPTED_DEFAULT_PASSWORD_PLACEHOLDER");
+					}
+					else
+					{
+						msEvlavelPassword = KDEncryption.Decrypt(sTdf);
+					}
+					SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Server");
+					try
+					{
+						msEvlavelServer = Strings.Space(256);
+						nSize = 256;
+						lpSectionName = "database";
+						lpKeyName = "server";
+						lpDefault = "";
+						nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msEvlavelServer, nSize, ref msEvlavelSAMIni);
+						msEvlavelServer = Strings.Left(msEvlavelServer, nLength);
+					}
+					catch (Exception ex12)
+					{
+						ProjectData.SetProjectError(ex12);
+						Exception ex13 = ex12;
+						msError = msError + "\r\n" + ex13.ToString() + " - " + ex13.Message;
+						msEvlavelServer = "";
+						ProjectData.ClearProjectError();
+						return;
+					}
+					if (Operators.CompareString(msEvlavelServer, "", false) == 0)
+					{
+						msError += "Read was not successful. No error returned.";
+					}
+					else
+					{
+						SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Database");
+						try
+						{
+							msGalvoNixbase = Strings.Space(256);
+							nSize = 256;
+							lpSectionName = "database";
+							lpKeyName = "database";
+							lpDefault = "";
+							nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msGalvoNixbase, nSize, ref msEvlavelSAMIni);
+							msGalvoNixbase = Strings.Left(msGalvoNixbase, nLength);
+						}
+						catch (Exception ex14)
+						{
+							ProjectData.SetProjectError(ex14);
+							Exception ex15 = ex14;
+							msError = msError + "\r\n" + ex15.ToString() + " - " + ex15.Message;
+							msGalvoNixbase = "";
+							ProjectData.ClearProjectError();
+							return;
+						}
+						if (Operators.CompareString(msGalvoNixbase, "", false) == 0)
+						{
+							msError += "Read was not successful. No error returned.";
+						}
+						else
+						{
+							SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Port");
+							try
+							{
+								msEvlavelPort = Strings.Space(256);
+								nSize = 256;
+								lpKeyName = "database";
+								lpSectionName = "port";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref msEvlavelPort, nSize, ref msEvlavelSAMIni);
+								msEvlavelPort = Strings.Left(msEvlavelPort, nLength);
+							}
+							catch (Exception ex16)
+							{
+								ProjectData.SetProjectError(ex16);
+								msEvlavelPort = "";
+								ProjectData.ClearProjectError();
+							}
+							SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Document Naming Method");
+							try
+							{
+								nSize = 256;
+								msDocumentNamingMethod = Strings.Space(256);
+								lpDefault = "case";
+								lpSectionName = "documentnamingmethod";
+								lpKeyName = "";
+								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref msDocumentNamingMethod, nSize, ref msEvlavelSAMIni);
+								msDocumentNamingMethod = Strings.Left(msDocumentNamingMethod, nLength);
+							}
+							catch (Exception ex18)
+							{
+								ProjectData.SetProjectError(ex18);
+								Exception ex19 = ex18;
+								msError = msError + "\r\n" + ex19.ToString() + " - " + ex19.Message;
+								msDocumentNamingMethod = "";
+								ProjectData.ClearProjectError();
+								return;
+							}
+							if (string.IsNullOrEmpty(msEvlavelServer))
+							{
+								msEvlavelServer = "";
+							}
+							if (string.IsNullOrEmpty(msGalvoNixbase))
+							{
+								msGalvoNixbase = "";
+							}
+							if (string.IsNullOrEmpty(msEvlavelPort))
+							{
+								msEvlavelPort = "";
+							}
+							if (string.IsNullOrEmpty(msDocumentNamingMethod))
+							{
+								msDocumentNamingMethod = "";
+							}
+							bool bConnectionFound = false;
+							if (GetEvlavelConnectionString())
+							{
+								bConnectionFound = true;
+								ClearKHError();
+							}
+							SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Isolation Level");
+							try
+							{
+								msIsolationLevel = Strings.Space(256);
+								nSize = 256;
+								lpKeyName = "database";
+								lpSectionName = "ISOLATION_LEVEL";
+								lpDefault = "READ UNCOMMITTED";
+								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref msIsolationLevel, nSize, ref msEvlavelSAMIni);
+								msIsolationLevel = Strings.Left(msIsolationLevel, nLength);
+							}
+							catch (Exception ex20)
+							{
+								ProjectData.SetProjectError(ex20);
+								Exception ex21 = ex20;
+								msError = msError + "\r\n" + ex21.ToString() + " - " + ex21.Message;
+								msIsolationLevel = "READ UNCOMMITTED";
+								ProjectData.ClearProjectError();
+							}
+							msIsolationLevel = msIsolationLevel.ToUpper();
+							string sIsolationLevel = msIsolationLevel;
+							if (Operators.CompareString(sIsolationLevel, "READ COMMITTED", false) == 0)
+							{
+								moIsolationLevel = System.Data.IsolationLevel.ReadCommitted;
+							}
+							else if (Operators.CompareString(sIsolationLevel, "READ UNCOMMITTED", false) == 0)
+							{
+								moIsolationLevel = System.Data.IsolationLevel.ReadUncommitted;
+							}
+							else if (Operators.CompareString(sIsolationLevel, "REPEATABLE READ", false) == 0)
+							{
+								moIsolationLevel = System.Data.IsolationLevel.RepeatableRead;
+							}
+							else if (Operators.CompareString(sIsolationLevel, "SERIALIZABLE", false) == 0)
+							{
+								moIsolationLevel = System.Data.IsolationLevel.Serializable;
+							}
+							else if (Operators.CompareString(sIsolationLevel, "SNAPSHOT", false) == 0)
+							{
+								moIsolationLevel = System.Data.IsolationLevel.Snapshot;
+							}
+							else
+							{
+								msIsolationLevel = "READ UNCOMMITTED";
+								moIsolationLevel = System.Data.IsolationLevel.ReadUncommitted;
+							}
+							SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Lock Timeout");
+							string sLockTimeout = "0";
+							try
+							{
+								sLockTimeout = Strings.Space(256);
+								nSize = 256;
+								lpSectionName = "database";
+								lpKeyName = "LockTimeOut";
+								lpDefault = "0";
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sLockTimeout, nSize, ref msEvlavelSAMIni);
+								sLockTimeout = Strings.Left(sLockTimeout, nLength);
+							}
+							catch (Exception ex22)
+							{
+								ProjectData.SetProjectError(ex22);
+								Exception ex23 = ex22;
+								msError = msError + "\r\n" + ex23.ToString() + " - " + ex23.Message;
+								sLockTimeout = "0";
+								ProjectData.ClearProjectError();
+							}
+							try
+							{
+								mnCommandTimeout = Conversions.ToInteger(sLockTimeout);
+								if (!(mnCommandTimeout > 0))
+								{
+									mnCommandTimeout = 0;
+								}
+							}
+							catch (Exception ex24)
+							{
+								ProjectData.SetProjectError(ex24);
+								ProjectData.ClearProjectError();
+							}
+							if (bConnectionFound)
+							{
+								ClearKHError();
+							}
+						}
+					}
+				}
+			}
+		}
+
+		private string GetSQLConnectionProvider()
+		{
+			RegistryKey registryKey = null;
+			string result = string.Empty;
+			if (registryKey == null)
+			{
+				result = "MSOLEDBSQL";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex)
+				{
+					ProjectData.SetProjectError(ex);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey == null)
+			{
+				result = "SQLNCLI12";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex2)
+				{
+					ProjectData.SetProjectError(ex2);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey == null)
+			{
+				result = "SQLNCLI11";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex3)
+				{
+					ProjectData.SetProjectError(ex3);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey == null)
+			{
+				result = "SQLNCLI10";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex4)
+				{
+					ProjectData.SetProjectError(ex4);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey == null)
+			{
+				result = "SQLNCLI9";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex5)
+				{
+					ProjectData.SetProjectError(ex5);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey == null)
+			{
+				result = "SQLNCLI";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex6)
+				{
+					ProjectData.SetProjectError(ex6);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey == null)
+			{
+				result = "SQLOLEDB";
+				try
+				{
+					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
+				}
+				catch (Exception ex7)
+				{
+					ProjectData.SetProjectError(ex7);
+					registryKey = null;
+					ProjectData.ClearProjectError();
+				}
+			}
+			if (registryKey != null)
+			{
+				registryKey.Close();
+				registryKey.Dispose();
+				registryKey = null;
+				return result;
+			}
+			return "";
+		}
+
+		private bool GetEvlavelConnectionString()
+		{
+			if (!string.IsNullOrEmpty(msConnectionString))
+			{
+				return true;
+			}
+			string sProvider = "";
+			if (!string.IsNullOrEmpty(msProvider))
+			{
+				sProvider = msProvider;
+			}
+			else
+			{
+				sProvider = GetSQLConnectionProvider();
+				msProvider = sProvider;
+			}
+			if (string.IsNullOrEmpty(sProvider))
+			{
+				return false;
+			}
+			if (!string.IsNullOrEmpty(msDBType))
+			{
+				if (Operators.CompareString(msDBType, "SQL", false) != 0 | Operators.CompareString(msDBType, "AzureSQL", false) == 0)
+				{
+					msConnectionString = string.Format("Provider=" + msProvider + ";Server=tcp:{3}{4};Initial Catalog={2};Persist Security Info=True;User ID={1};Password={0};MultipleActiveResultSets=True;Encrypt=True;TrustServerCertificate=False;Connection Timeout=30;Pooling=True;", new object[]
+					{
+						msAzureDBUserPwd,
+						msAzureDBUserName,
+						msAzureDBName,
+						msAzureServer,
+						msAzurePort
+					});
+					return true;
+				}
+			}
+			msConnectionString = "Provider=" + msProvider + ";Server=" + msEvlavelServer;
+			if (!string.IsNullOrEmpty(msEvlavelPort))
+			{
+				msConnectionString = msConnectionString + "," + msEvlavelPort;
+			}
+			msConnectionString = msConnectionString + ";Database=" + msGalvoNixbase + ";";
+			if (mbWindowsLogon)
+			{
+				msConnectionString += "Trusted_Connection=Yes;";
+			}
+			else
+			{
+				msConnectionString = msConnectionString + "Uid=" + msEvlavelUser + ";Pwd=" + msEvlavelPassword + ";";
+			}
+			if (Operators.CompareString(msProvider, "MSOLEDBSQL", false) == 0 || msProvider.IndexOf("SQLNCLI") == 0)
+			{
+				msConnectionString += "MARS Connection=True;";
+			}
+			return true;
+		}
+		public string AzureError
+		{
+			get
+			{
+				return msAzureError;
+			}
+		}
+
+		public string AzureIP
+		{
+			get
+			{
+				return msAzureIP;
+			}
+		}
+	}
+}
