@@ -38,7 +38,7 @@ stop)
     pg_ctlcluster 15 kh stop 2>/dev/null || true
     ;;
 createdb)
-    psql_admin "-c 'DROP DATABASE IF EXISTS \"$2\"' -c 'CREATE DATABASE \"$2\"'"
+    psql_admin "-c 'DROP DATABASE IF EXISTS \"$2\" WITH (FORCE)' -c 'CREATE DATABASE \"$2\"'"
     su postgres -c "psql -q -v ON_ERROR_STOP=1 -p $PG_PORT -d '$2'" <db/schema.sql >/dev/null
     ;;
 *)

@@ -338,6 +338,10 @@ namespace GalvoNix
 							msAzureDBUserPwd = KDEncryption.Decrypt(sAzureDBUserPwd);
 						}
 					}
+					if (GetEvlavelConnectionString())
+					{
+						ClearKHError();
+					}
 				}
 				else
 				{

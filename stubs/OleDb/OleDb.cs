@@ -47,7 +47,7 @@ namespace System.Data.OleDb
         /// <summary>Turns the keys of a SQL Server provider's connection string into Npgsql's.</summary>
         internal static string ToNpgsql(string oleDb)
         {
-            var target = new NpgsqlConnectionStringBuilder();
+            var target = new NpgsqlConnectionStringBuilder { Pooling = false };
             bool trusted = false;
             foreach (string part in oleDb.Split(';'))
             {
