@@ -1,6 +1,7 @@
 Public Class AzureResult
     Public Enum AzureResultCode
         Ok
+        Success = Ok
         AccountCreationFailure
         BlobClientCreationFailure
         BlobContainerReferenceFailure
@@ -14,6 +15,7 @@ Public Class AzureResult
         SourceFileFailure
         BlockBlobUploadFileFailure
         Unhandled
+        InvalidInput
     End Enum
 
     ''' <summary>
