@@ -990,7 +990,7 @@ Partial Public Class Application
         End Try
     End Sub
 
-    Private Sub Application_DispatcherUnhandledException(sender As Object, e As DispatcherUnhandledExceptionEventArgs)
+    Private Sub Application_DispatcherUnhandledException(sender As Object, e As DispatcherUnhandledExceptionEventArgs) Handles Me.DispatcherUnhandledException
         ' Each log step has its own Try, so one failure does not stop the rest. For example,
         ' TargetSite can be Nothing, which throws on the third entry only.
         Try
