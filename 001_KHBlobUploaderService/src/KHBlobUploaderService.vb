@@ -30,6 +30,8 @@ Public Class KHBlobUploaderService
         MyBase.New()
 
         Me.InitializeComponent()
+        AddHandler AppDomain.CurrentDomain.UnhandledException, AddressOf CurrentDomain_UnhandledException
+        AddHandler System.Windows.Forms.Application.ThreadException, AddressOf Application_ThreadException
 
         ' With AutoLog off, ServiceBase writes no start and stop entries of its own. All entries
         ' go through Monitor.WriteEventLogEntry.
@@ -687,9 +689,10 @@ Public Class KHBlobUploaderService
 
             sEXPath = oUri.LocalPath
 
-            ' The service's own file name is replaced with KHBlobUploader.exe in the same folder.
-            ' For example, C:\Svc\KHBlobUploaderService.exe becomes C:\Svc\KHBlobUploader.exe.
-            Dim iPos As Integer = sEXPath.LastIndexOf("\")
+            ' The service's own file name is replaced with KHBlobUploader.exe in the same folder, cut
+            ' at the platform's folder separator. For example, C:\Svc\KHBlobUploaderService.exe
+            ' becomes C:\Svc\KHBlobUploader.exe.
+            Dim iPos As Integer = sEXPath.LastIndexOf(Path.DirectorySeparatorChar)
 
             If iPos >= 0 Then
                 sEXPath = sEXPath.Substring(0, iPos + 1) & "KHBlobUploader.exe"
