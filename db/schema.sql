@@ -92,3 +92,66 @@ CREATE TABLE IF NOT EXISTS dbo.BlobStorageDeletedItems (
     Added timestamp NOT NULL DEFAULT now()
 );
 -- dbo.BlobStorageTransferTable is made by the uploader itself (statement CreateTableIfNotExist).
+
+-- Checkouts of network documents (NetworkSecurity): the handlers' names and who holds which
+-- document, on which machine, at which local path, with the network file's write time.
+CREATE TABLE IF NOT EXISTS dbo.Handlers (
+    Handler varchar(10) PRIMARY KEY,
+    HandlerName varchar(100) NOT NULL
+);
+CREATE TABLE IF NOT EXISTS dbo.Checkouts (
+    TrackReference int PRIMARY KEY,
+    Handler varchar(10) NOT NULL,
+    LocalHost varchar(100),
+    LocalPath varchar(500),
+    LastWriteTime timestamp,
+    CheckedOutAt timestamp NOT NULL DEFAULT now()
+);
+
+-- (HomeIdentifier): the document at that network path.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPGetDocumentTrackreference(varchar)
+RETURNS TABLE ("TrackReference" int, "CurrentVersion" int) AS $$
+    SELECT TrackReference, CurrentVersion FROM dbo.Documents WHERE FilePath = $1;
+$$ LANGUAGE sql;
+
+-- A checkout as the procedures return it.
+CREATE TYPE dbo.CheckoutRow AS ("TrackReference" int, "HomeIdentifier" varchar, "Handler" varchar, "HandlerName" varchar,
+                                "LastWriteTime" timestamp, "LocalPath" varchar, "CheckedOutAt" timestamp);
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPCheckout(int) RETURNS SETOF dbo.CheckoutRow AS $$
+    SELECT c.TrackReference, d.FilePath, c.Handler, COALESCE(h.HandlerName, ''), c.LastWriteTime, COALESCE(c.LocalPath, ''), c.CheckedOutAt
+    FROM dbo.Checkouts c JOIN dbo.Documents d ON d.TrackReference = c.TrackReference
+    LEFT JOIN dbo.Handlers h ON h.Handler = c.Handler
+    WHERE c.TrackReference = $1;
+$$ LANGUAGE sql;
+
+-- (TrackReference or 0, HomeIdentifier, Handler, LastWriteTime): checks the document out to the
+-- handler unless it is checked out already; either way the checkout that stands.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPCheckoutDocument(int, varchar, varchar, timestamp) RETURNS SETOF dbo.CheckoutRow AS $$
+    INSERT INTO dbo.Checkouts (TrackReference, Handler, LastWriteTime)
+    SELECT d.TrackReference, $3, $4 FROM dbo.Documents d
+    WHERE (d.TrackReference = $1 OR $1 = 0 AND d.FilePath = $2)
+      AND NOT EXISTS (SELECT 1 FROM dbo.Checkouts c WHERE c.TrackReference = d.TrackReference);
+    SELECT c.* FROM dbo.Documents d, dbo.ky_NETSPCheckout(d.TrackReference) c
+    WHERE d.TrackReference = $1 OR $1 = 0 AND d.FilePath = $2;
+$$ LANGUAGE sql;
+
+-- (TrackReference, Handler, LocalHost, LocalPath): where the handler's checked-out copy lives.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPCheckoutDocumentSetLocalPath(int, varchar, varchar, varchar) RETURNS SETOF dbo.CheckoutRow AS $$
+    UPDATE dbo.Checkouts SET LocalHost = $3, LocalPath = $4 WHERE TrackReference = $1 AND Handler = $2;
+    SELECT * FROM dbo.ky_NETSPCheckout($1);
+$$ LANGUAGE sql;
+
+-- (TrackReference, Handler): ends the handler's checkout.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPUndoCheckout(int, varchar) RETURNS void AS $$
+    DELETE FROM dbo.Checkouts WHERE TrackReference = $1 AND Handler = $2;
+$$ LANGUAGE sql;
+
+-- (TrackReference, Version): the file of that version (the current one for 0 or the current
+-- number) and the document's matter and type.
+CREATE OR REPLACE FUNCTION dbo.ky_NETSPGetAzureDATInfo(int, int)
+RETURNS TABLE ("FilePath" varchar, "MatterUniqueID" int, "TrackReference" int, "Type" varchar, "IsCurrent" boolean, "RetrievedVersion" int) AS $$
+    SELECT COALESCE(v.FilePath, d.FilePath), d.MatterUniqueID, d.TrackReference, d.Type, v.FilePath IS NULL, COALESCE(v.Version, d.CurrentVersion)
+    FROM dbo.Documents d
+    LEFT JOIN dbo.DocumentVersions v ON v.TrackReference = d.TrackReference AND v.Version = $2 AND $2 <> d.CurrentVersion
+    WHERE d.TrackReference = $1;
+$$ LANGUAGE sql;

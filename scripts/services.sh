@@ -11,14 +11,14 @@ cd "$(dirname "$0")/.."
 PG_PORT="${KH_PG_PORT:-5499}"
 mkdir -p .run
 
-psql_admin() { su postgres -c "psql -q -v ON_ERROR_STOP=1 -p $PG_PORT $*"; }
+psql_admin() { su postgres -c "PGOPTIONS=--client-min-messages=warning psql -q -v ON_ERROR_STOP=1 -p $PG_PORT $*"; }
 
 case "${1:-}" in
 start)
     if ! pg_lsclusters -h | awk '{print $1"/"$2}' | grep -qx "15/kh"; then
         pg_createcluster 15 kh -p "$PG_PORT" -- --auth=trust >/dev/null
     fi
-    pg_ctlcluster 15 kh start 2>/dev/null || pg_ctlcluster 15 kh status >/dev/null
+    pg_ctlcluster 15 kh start >/dev/null 2>&1 || pg_ctlcluster 15 kh status >/dev/null
     for role in root "$(id -un)"; do
         psql_admin "-c \"DO \\\$\\\$BEGIN IF NOT EXISTS (SELECT 1 FROM pg_roles WHERE rolname = '$role') THEN CREATE ROLE \\\"$role\\\" LOGIN SUPERUSER; END IF; END\\\$\\\$\""
     done

@@ -1,0 +1,17 @@
+#!/usr/bin/env bash
+# Runs examples/ (KHData, AzureFunctions and NetworkSecurity as a caller uses them) against the
+# stand-ins: a database "example" with one document in .run/example/share, a console whose sam.ini
+# names it, and Azurite.
+set -euo pipefail
+cd "$(dirname "$0")/.."
+RUN="$PWD/.run/example"
+export MONO_IOMAP=all
+dotnet build examples/Example.csproj -v q -nologo >/dev/null
+scripts/services.sh start
+mkdir -p "$RUN/share" "$RUN/evlavel"
+echo "example document" >"$RUN/share/letter.docx"
+scripts/services.sh createdb example
+su postgres -c "psql -q -p ${KH_PG_PORT:-5499} -d example -v file='$RUN/share/letter.docx'" <<<"INSERT INTO dbo.Documents (MatterUniqueID, FilePath) VALUES (10, :'file'); INSERT INTO dbo.Handlers VALUES ('UH', 'Una Handler');"
+printf '[database]\nserver=127.0.0.1\nport=%s\ndatabase=example\nWindowsLogon=1\n' "${KH_PG_PORT:-5499}" >"$RUN/evlavel/sam.ini"
+csharp -e "var k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\Evlavel\"); k.SetValue(\"Console\", \"$RUN/evlavel/Evlavel.exe\"); k.Close();" >/dev/null
+mono examples/bin/Debug/net48/Example.exe "$RUN/checkouts"
