@@ -69,6 +69,8 @@ Public Class ServiceTests
         If Not Directory.Exists(sLog) Then Return oEntries
         For Each sFile As String In Directory.GetFiles(sLog, "*.log").OrderBy(Function(f) CInt(Path.GetFileNameWithoutExtension(f)))
             Dim sText As String = File.ReadAllText(sFile)
+            ' An entry that is still being written is read on the next look.
+            If sText.IndexOf("ReplacementStrings:") < 0 Then Exit For
             oEntries.Add(sText.Substring(sText.IndexOf("ReplacementStrings:")))
         Next
         Return oEntries
