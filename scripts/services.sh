@@ -35,7 +35,7 @@ start)
     ;;
 stop)
     if [ -f .run/azurite.pid ]; then kill "$(cat .run/azurite.pid)" 2>/dev/null || true; rm -f .run/azurite.pid; fi
-    pg_ctlcluster 15 kh stop 2>/dev/null || true
+    pg_ctlcluster 15 kh stop >/dev/null 2>&1 || true
     ;;
 createdb)
     psql_admin "-c 'DROP DATABASE IF EXISTS \"$2\" WITH (FORCE)' -c 'CREATE DATABASE \"$2\"'"

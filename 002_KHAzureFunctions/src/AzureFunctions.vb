@@ -81,22 +81,31 @@ Public Class AzureFunctions
     End Function
 
     ''' <summary>
-    ''' Success when the blob exists, InvalidInput when it does not.
+    ''' Runs one step on the blob: Success, or the code that the step gives; nFailure when the step
+    ''' throws, the failing step's code when the blob cannot be reached, Unhandled for anything else.
     ''' </summary>
-    Public Shared Function DocumentExistsInAzure(ByVal sBlob As String, ByVal sContainer As String) As AzureResult
+    Private Shared Function OnBlob(ByVal sBlob As String, ByVal sContainer As String, ByVal nFailure As AzureResult.AzureResultCode, ByVal oStep As Func(Of CloudBlockBlob, AzureResult.AzureResultCode)) As AzureResult
         Dim oResult As New AzureResult
         Try
             Dim oBlob As CloudBlockBlob = GetBlob(sBlob, sContainer, oResult)
             If oBlob Is Nothing Then Return oResult
             Try
-                If Not oBlob.Exists() Then oResult.ErrorCode = AzureResult.AzureResultCode.InvalidInput
+                oResult.ErrorCode = oStep(oBlob)
             Catch ex As Exception
-                Return Failure(AzureResult.AzureResultCode.BlockBlobExistenceFailure, ex)
+                Return Failure(nFailure, ex)
             End Try
         Catch ex As Exception
             Return Failure(AzureResult.AzureResultCode.Unhandled, ex)
         End Try
         Return oResult
+    End Function
+
+    ''' <summary>
+    ''' Success when the blob exists, InvalidInput when it does not.
+    ''' </summary>
+    Public Shared Function DocumentExistsInAzure(ByVal sBlob As String, ByVal sContainer As String) As AzureResult
+        Return OnBlob(sBlob, sContainer, AzureResult.AzureResultCode.BlockBlobExistenceFailure,
+                      Function(oBlob) If(oBlob.Exists(), AzureResult.AzureResultCode.Success, AzureResult.AzureResultCode.InvalidInput))
     End Function
 
     ''' <summary>
@@ -124,36 +133,20 @@ Public Class AzureFunctions
     ''' SourceFileFailure when the local file is missing.
     ''' </summary>
     Public Shared Function UploadDocumentToAzure(ByVal sLocalFile As String, ByVal sBlob As String, ByVal sContainer As String) As AzureResult
-        Dim oResult As New AzureResult
-        Try
-            If Not File.Exists(sLocalFile) Then Return Failure(AzureResult.AzureResultCode.SourceFileFailure, New FileNotFoundException("Source file not found", sLocalFile))
-            Dim oBlob As CloudBlockBlob = GetBlob(sBlob, sContainer, oResult)
-            If oBlob Is Nothing Then Return oResult
-            Try
-                oBlob.UploadFromFile(sLocalFile)
-            Catch ex As Exception
-                Return Failure(AzureResult.AzureResultCode.BlockBlobUploadFileFailure, ex)
-            End Try
-        Catch ex As Exception
-            Return Failure(AzureResult.AzureResultCode.Unhandled, ex)
-        End Try
-        Return oResult
+        If Not File.Exists(sLocalFile) Then Return Failure(AzureResult.AzureResultCode.SourceFileFailure, New FileNotFoundException("Source file not found", sLocalFile))
+        Return OnBlob(sBlob, sContainer, AzureResult.AzureResultCode.BlockBlobUploadFileFailure,
+                      Function(oBlob)
+                          oBlob.UploadFromFile(sLocalFile)
+                          Return AzureResult.AzureResultCode.Success
+                      End Function)
     End Function
 
     Public Shared Function DeleteAzureDocument(ByVal sBlob As String, ByVal sContainer As String) As AzureResult
-        Dim oResult As New AzureResult
-        Try
-            Dim oBlob As CloudBlockBlob = GetBlob(sBlob, sContainer, oResult)
-            If oBlob Is Nothing Then Return oResult
-            Try
-                oBlob.Delete()
-            Catch ex As Exception
-                Return Failure(AzureResult.AzureResultCode.BlockBlobFailure, ex)
-            End Try
-        Catch ex As Exception
-            Return Failure(AzureResult.AzureResultCode.Unhandled, ex)
-        End Try
-        Return oResult
+        Return OnBlob(sBlob, sContainer, AzureResult.AzureResultCode.BlockBlobFailure,
+                      Function(oBlob)
+                          oBlob.Delete()
+                          Return AzureResult.AzureResultCode.Success
+                      End Function)
     End Function
 
     ''' <summary>
