@@ -34,7 +34,14 @@ start)
     fi
     ;;
 stop)
-    if [ -f .run/azurite.pid ]; then kill "$(cat .run/azurite.pid)" 2>/dev/null || true; rm -f .run/azurite.pid; fi
+    if [ -f .run/azurite.pid ]; then
+        pid=$(cat .run/azurite.pid)
+        kill "$pid" 2>/dev/null || true
+        # Azurite closes its service on SIGTERM but its process may linger.
+        for _ in $(seq 1 20); do kill -0 "$pid" 2>/dev/null || break; sleep 0.25; done
+        kill -9 "$pid" 2>/dev/null || true
+        rm -f .run/azurite.pid
+    fi
     pg_ctlcluster 15 kh stop >/dev/null 2>&1 || true
     ;;
 createdb)
