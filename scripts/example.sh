@@ -8,10 +8,9 @@ RUN="$PWD/.run/example"
 export MONO_IOMAP=all
 dotnet build examples/Example.csproj -v q -nologo >/dev/null
 scripts/services.sh start
-mkdir -p "$RUN/share" "$RUN/evlavel"
+mkdir -p "$RUN/share"
 echo "example document" >"$RUN/share/letter.docx"
 scripts/services.sh createdb example
 su postgres -c "psql -q -p ${KH_PG_PORT:-5499} -d example -v file='$RUN/share/letter.docx'" <<<"INSERT INTO dbo.Documents (MatterUniqueID, FilePath) VALUES (10, :'file'); INSERT INTO dbo.Handlers VALUES ('UH', 'Una Handler');"
-printf '[database]\nserver=127.0.0.1\nport=%s\ndatabase=example\nWindowsLogon=1\n' "${KH_PG_PORT:-5499}" >"$RUN/evlavel/sam.ini"
-csharp -e "var k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\Evlavel\"); k.SetValue(\"Console\", \"$RUN/evlavel/Evlavel.exe\"); k.Close();" >/dev/null
+scripts/services.sh console example "$RUN/evlavel"
 mono examples/bin/Debug/net48/Example.exe "$RUN/checkouts"

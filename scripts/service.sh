@@ -15,15 +15,15 @@ case "${1:-}" in
 start)
     dotnet build 001_KHBlobUploaderService/src/KHBlobUploaderService.vbproj -v q -nologo >/dev/null
     dotnet build 005_KHBlobUploader/src/KHBlobUploader.vbproj -v q -nologo >/dev/null
-    mkdir -p "$RUN/service" "$RUN/share" "$RUN/evlavel"
+    mkdir -p "$RUN/service" "$RUN/share"
     cp -r 005_KHBlobUploader/src/bin/Debug/net48/. 001_KHBlobUploaderService/src/bin/Debug/net48/. "$RUN/service/"
     scripts/services.sh start
     if ! su postgres -c "psql -p ${KH_PG_PORT:-5499} -lqt" | cut -d'|' -f1 | grep -qw evlavel; then
         scripts/services.sh createdb evlavel
         su postgres -c "psql -q -p ${KH_PG_PORT:-5499} -d evlavel -v folder='$RUN/share'" <<<"INSERT INTO dbo.SystemConfig (SCWPFolder) VALUES (:'folder');"
     fi
-    printf '[database]\nserver=127.0.0.1\nport=%s\ndatabase=evlavel\nWindowsLogon=1\n' "${KH_PG_PORT:-5499}" >"$RUN/evlavel/sam.ini"
-    csharp -e "var k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\Evlavel\"); k.SetValue(\"Console\", \"$RUN/evlavel/Evlavel.exe\"); k.Close(); Microsoft.Win32.Registry.CurrentUser.CreateSubKey(\"software\").Close();" >/dev/null
+    scripts/services.sh console evlavel "$RUN/evlavel"
+    csharp -e 'Microsoft.Win32.Registry.CurrentUser.CreateSubKey("software").Close();' >/dev/null
     mono-service -l:"$RUN/service.lock" -d:"$RUN/service" "$RUN/service/KHBlobUploaderService.exe"
     echo "started; event log: $RUN/eventlog/KHBlobUploaderServiceLog"
     ;;

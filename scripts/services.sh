@@ -6,6 +6,8 @@
 #                               stand-in's provider key HKEY_CLASSES_ROOT\MSOLEDBSQL.
 #   scripts/services.sh stop    stops Azurite and the cluster.
 #   scripts/services.sh createdb NAME   a new database NAME with db/schema.sql.
+#   scripts/services.sh console NAME DIR   registers DIR as the Evlavel console, its sam.ini
+#                               naming database NAME (the role of the user running the program).
 set -euo pipefail
 cd "$(dirname "$0")/.."
 PG_PORT="${KH_PG_PORT:-5499}"
@@ -48,8 +50,13 @@ createdb)
     psql_admin "-c 'DROP DATABASE IF EXISTS \"$2\" WITH (FORCE)' -c 'CREATE DATABASE \"$2\"'"
     su postgres -c "psql -q -v ON_ERROR_STOP=1 -p $PG_PORT -d '$2'" <db/schema.sql >/dev/null
     ;;
+console)
+    mkdir -p "$3"
+    printf '[database]\nserver=127.0.0.1\nport=%s\ndatabase=%s\nWindowsLogon=1\n' "$PG_PORT" "$2" >"$3/sam.ini"
+    csharp -e "var k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(@\"SOFTWARE\Evlavel\"); k.SetValue(\"Console\", \"$3/Evlavel.exe\"); k.Close();" >/dev/null
+    ;;
 *)
-    echo "usage: $0 start|stop|createdb NAME" >&2
+    echo "usage: $0 start|stop|createdb NAME|console NAME DIR" >&2
     exit 2
     ;;
 esac

@@ -219,7 +219,6 @@ namespace GalvoNix
                     {
                         oCommand.ExecuteNonQuery();
                     }
-                    oCommand.Parameters.Clear();
                     if (oTransaction != null) oTransaction.Commit();
                     ClearKHError();
                     return oResult;
