@@ -6,7 +6,7 @@ set -euo pipefail
 cd "$(dirname "$0")/.."
 RUN="$PWD/.run/example"
 export MONO_IOMAP=all
-dotnet build examples/Example.csproj -v q -nologo >/dev/null
+log=$(dotnet build examples/Example.csproj -v q -nologo) || { echo "$log" >&2; exit 1; }
 scripts/services.sh start
 mkdir -p "$RUN/share"
 echo "example document" >"$RUN/share/letter.docx"
