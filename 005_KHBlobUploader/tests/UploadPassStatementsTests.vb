@@ -13,8 +13,8 @@ Public Class UploadPassStatementsTests
         oKHData = New KHData()
         Assert.Equal(0, oKHData.KHErrorCode())
         oKHData.RunSQLCommand("INSERT INTO dbo.Matters VALUES (10, 'M10');" &
-            "INSERT INTO dbo.Documents (TrackReference, MatterUniqueID, FilePath, Type, CurrentVersion) VALUES (1, 10, '/share/1.docx', 'doc', 2), (2, 10, '/share/folder', 'fol', 1), (3, 10, '/share/3.DOCX', 'doc', 1);" &
-            "INSERT INTO dbo.DocumentVersions VALUES (1, 1, '/share/versions/1_1.doc');" &
+            "INSERT INTO dbo.Documents (TrackReference, MatterUniqueID, FilePath, Type, CurrentVersion) VALUES (1, 10, '/share/1.docx', 'doc', 2), (2, 10, '/share/folder', 'FOL', 1), (3, 10, '/share/3.DOCX', 'doc', 1);" &
+            "INSERT INTO dbo.DocumentVersions VALUES (1, 1, '/share/versions/1_1.doc'), (2, 1, '/share/folder');" &
             "INSERT INTO dbo.Precedents (FilePath, TemplatePath) VALUES ('/prec/letter.dotx', 'letters/letter.dotx');" &
             "INSERT INTO dbo.Briefs VALUES (7, '/share/briefs/7.tmp', 'briefs/7.tmp', '2024-01-02');")
         Run("CreateTableIfNotExist")
@@ -93,11 +93,14 @@ Public Class UploadPassStatementsTests
     End Sub
 
     <Fact>
-    Public Sub AChangedCurrentFileIsQueuedAgain()
+    Public Sub AChangedOrMovedCurrentFileIsQueuedAgain()
         oKHData.RunSQLCommand("UPDATE dbo.BlobStorageTransferTable SET Status = 1")
         oKHData.RunSQLCommand("UPDATE dbo.Documents SET Modified = now() + interval '1 minute' WHERE TrackReference = 1")
+        ' Moved to another matter's folder, its Modified unchanged: queued at its new path.
+        oKHData.RunSQLCommand("UPDATE dbo.Documents SET MatterUniqueID = 11, FilePath = '/share/11/3.DOCX' WHERE TrackReference = 3")
         Run("DocumentReversion")
-        Assert.Equal({"TrackReference=1;Version=2"}, Rows(Statement("GetAThousandDocumentsAndTheirVersions"), "TrackReference", "Version"))
+        Assert.Equal({"MatterUniqueID=10;TrackReference=1;Version=2;FilePath=/share/1.docx;CurrentVersion=True",
+                      "MatterUniqueID=11;TrackReference=3;Version=1;FilePath=/share/11/3.DOCX;CurrentVersion=True"}, Queue())
     End Sub
 
     <Fact>
