@@ -657,6 +657,7 @@ Public Class KHBlobUploaderService
                 End If
             Catch
             End Try
+            oBUKey.Close()
             ' Only the exact, case-sensitive text "True" turns debug mode on; any other value
             ' turns it off. An event entry is written only when the mode changes.
             If sDebugMode = "True" Then
@@ -854,6 +855,8 @@ Public Class KHBlobUploaderService
 
                 ' The result is Nothing whenever any level could not be opened or created. Each
                 ' failure has already been logged, so callers only need the Nothing check.
+                oSW.Close()
+                oCUser.Close()
                 GetKHBlobUploaderRegistryKey = oKH
             End If
         End If
