@@ -72,9 +72,9 @@ namespace GalvoNix
             try
             {
                 // The error is set before opening, so any failure below leaves it in place. It is
-                // cleared only when a connection is stored. The stored text includes the full
-                // connection string.
-                SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " + msConnectionString);
+                // cleared only when a connection is stored. The stored text includes the
+                // connection string with its password masked.
+                SetKHError(KHErrorCodes.ConnectionFailure, "Connection failed: " + System.Text.RegularExpressions.Regex.Replace(msConnectionString, "(Password|Pwd)=[^;]*", "$1=*****", System.Text.RegularExpressions.RegexOptions.IgnoreCase));
                 oResult = new System.Data.OleDb.OleDbConnection();
                 oResult.ConnectionString = msConnectionString;
                 oResult.Open();
@@ -331,6 +331,8 @@ namespace GalvoNix
             }
             catch (Exception exFill1)
             {
+                oSQLAdapter.Dispose();
+                tdsTable.Dispose();
                 //close existing connection
                 try
                 {
@@ -686,14 +688,29 @@ namespace GalvoNix
             }
             catch (Exception ex)
             {
+                // On a connection that is still open, the statement reached the server and may
+                // have taken effect, so it is logged and thrown, not run again.
+                if (oConn.State == System.Data.ConnectionState.Open)
+                {
+                    try
+                    {
+                        LogError(ex, strSQL);
+                    }
+                    catch (Exception exLogErrorFirst)
+                    {
+                        // ignore
+                    }
+                    msError += "\r\n" + ex.ToString() + " - " + ex.Message;
+                    oSQLCommand.Dispose();
+                    throw;
+                }
+                oSQLCommand.Dispose();
                 //close existing connection
                 try
                 {
-                    // A failed execute closes the connection, which also drops any table being
-                    // read, then reconnects and runs the same SQL once more. A command that took
-                    // effect before the error was raised can therefore be applied twice. The first
-                    // exception is not logged, and if the reconnect fails the method returns false
-                    // instead of throwing.
+                    // A failed execute on a lost connection closes it, which also drops any
+                    // table being read, then reconnects and runs the same SQL once more. If the
+                    // reconnect fails the method returns false instead of throwing.
                     CloseConnection();
                 }
                 catch (Exception exCloseConn2)

@@ -127,6 +127,7 @@ namespace GalvoNix.Tests
                 Assert.Null(oData.EvlavelConnection());
                 Assert.Equal((int)KHData.KHErrorCodes.ConnectionFailure, oData.KHErrorCode());
                 Assert.StartsWith("Connection failed: ", oData.KHError());
+                Assert.DoesNotContain("secret", oData.KHError());
                 Assert.Single(oData.ExceptionList());
             }
         }
@@ -175,6 +176,12 @@ namespace GalvoNix.Tests
                 Assert.Equal((int)KHData.KHErrorCodes.CommandFailure, oData.KHErrorCode());
                 Assert.True(oData.GetSQLTable("SELECT SQLText FROM dbo.KHErrorLog"));
                 Assert.Equal("INSERT INTO dbo.NoSuchTable VALUES (1)", oData.RowItemString("SQLText"));
+
+                // A statement that failed after it took effect is not run a second time.
+                oData.RunSQLCommand("CREATE SEQUENCE dbo.Counter");
+                Assert.ThrowsAny<Exception>(() => oData.RunSQLCommand("SELECT nextval('dbo.Counter') / 0"));
+                Assert.True(oData.GetSQLTable("SELECT last_value FROM dbo.Counter"));
+                Assert.Equal("1", oData.RowItemString("last_value"));
             }
         }
     }
