@@ -103,13 +103,13 @@ Public Class KHBlobUploaderService
     ''' </summary>
     <System.Runtime.InteropServices.StructLayoutAttribute(LayoutKind.Sequential)> _
     Public Structure ServiceStatus
-        Public dwServiceType As Long
+        Public dwServiceType As Integer
         Public dwCurrentState As ServiceState
-        Public dwControlsAccepted As Long
-        Public dwWin32ExitCode As Long
-        Public dwServiceSpecificExitCode As Long
-        Public dwCheckPoint As Long
-        Public dwWaitHint As Long
+        Public dwControlsAccepted As Integer
+        Public dwWin32ExitCode As Integer
+        Public dwServiceSpecificExitCode As Integer
+        Public dwCheckPoint As Integer
+        Public dwWaitHint As Integer
     End Structure
 
     <System.Runtime.InteropServices.DllImport("advapi32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
@@ -731,6 +731,7 @@ Public Class KHBlobUploaderService
                 End
             End If
             Dim iSessionID As Integer = oCurrProc.SessionId
+            oCurrProc.Dispose()
 
             Dim poKHProcs() As Process = Nothing
             Try
@@ -751,6 +752,7 @@ Public Class KHBlobUploaderService
                     If oProc.SessionId = iSessionID Then
                         bStillRunning = True
                     End If
+                    oProc.Dispose()
                 Next
             End If
 
@@ -766,7 +768,7 @@ Public Class KHBlobUploaderService
                 ' Re-launch KHBlobUploader.exe
                 Try
                     ' The program starts in this service's session and under its account.
-                    Process.Start(sEXPath)
+                    Process.Start(sEXPath)?.Dispose()
                 Catch ex As Exception
                     Monitor.WriteEventLogEntry("Failed to launch """ & sEXPath & """" & vbNewLine & vbNewLine & ex.Message, EventLogEntryType.Error)
                 End Try

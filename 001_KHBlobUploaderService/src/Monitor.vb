@@ -6,23 +6,26 @@ Public Class Monitor
     Public Shared Sub WriteEventLogEntry(ByVal sEntry As String, ByVal nType As System.Diagnostics.EventLogEntryType)
         Dim oEventLog As System.Diagnostics.EventLog
         Dim oEventSourceData As System.Diagnostics.EventSourceCreationData
-        If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") = True Then
-            'Check source to see if it is associated with the required log   
-            Dim sCheckLogname As String = ""
-            Try
-                sCheckLogname = System.Diagnostics.EventLog.LogNameFromSourceName("KHBlobUploaderService", System.Environment.MachineName)
-            Catch
-            End Try
-            ' A source can belong to only one log. A source mapped elsewhere, or whose lookup
-            ' failed, is deleted so it can be re-created below.
-            If sCheckLogname <> "KHBlobUploaderServiceLog" Then System.Diagnostics.EventLog.DeleteEventSource("KHBlobUploaderService")
-        End If
-        oEventSourceData = New System.Diagnostics.EventSourceCreationData("KHBlobUploaderService", "KHBlobUploaderServiceLog")
-        'Check source. If it does not exist, create it.
-        If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") = False Then
-            ' This runs when the source is absent, including right after the deletion above.
-            System.Diagnostics.EventLog.CreateEventSource(oEventSourceData)
-        End If
+        Try
+            If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") = True Then
+                'Check source to see if it is associated with the required log   
+                Dim sCheckLogname As String = ""
+                Try
+                    sCheckLogname = System.Diagnostics.EventLog.LogNameFromSourceName("KHBlobUploaderService", System.Environment.MachineName)
+                Catch
+                End Try
+                ' A source can belong to only one log. A source mapped elsewhere, or whose lookup
+                ' failed, is deleted so it can be re-created below.
+                If sCheckLogname <> "KHBlobUploaderServiceLog" Then System.Diagnostics.EventLog.DeleteEventSource("KHBlobUploaderService")
+            End If
+            oEventSourceData = New System.Diagnostics.EventSourceCreationData("KHBlobUploaderService", "KHBlobUploaderServiceLog")
+            'Check source. If it does not exist, create it.
+            If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") = False Then
+                ' This runs when the source is absent, including right after the deletion above.
+                System.Diagnostics.EventLog.CreateEventSource(oEventSourceData)
+            End If
+        Catch
+        End Try
         oEventLog = Nothing
         Try
             oEventLog = New System.Diagnostics.EventLog("KHBlobUploaderServiceLog", System.Environment.MachineName, "KHBlobUploaderService")

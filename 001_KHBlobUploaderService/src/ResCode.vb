@@ -28,6 +28,7 @@ Public Class ResCode
         Catch ex As Exception
             Return ""
         End Try
+        If sSQL Is Nothing Then Return ""
         Dim n As Int32
         Dim sVariable, sValue As String
         For n = sValues.Length To 1 Step -1

@@ -94,25 +94,27 @@ Public Class Globals
     Public Shared Sub WriteEventLogEntry(ByVal sEntry As String, ByVal nType As EventLogEntryType)
 
         If Application.bRunningInService Then
-            If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
-                Dim MyLog As String = ""
-                Try
-                    MyLog = System.Diagnostics.EventLog.LogNameFromSourceName("KHBlobUploaderService", System.Environment.MachineName)
-                Catch
-                End Try
-                ' An event source can belong to only one log. A source registered under another
-                ' log is removed here and recreated below. If the log name cannot be read, MyLog
-                ' stays empty and the source is removed as well.
-                If MyLog <> "KHBlobUploaderServiceLog" Then System.Diagnostics.EventLog.DeleteEventSource("KHBlobUploaderService")
-            End If
+            Try
+                If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
+                    Dim MyLog As String = ""
+                    Try
+                        MyLog = System.Diagnostics.EventLog.LogNameFromSourceName("KHBlobUploaderService", System.Environment.MachineName)
+                    Catch
+                    End Try
+                    ' An event source can belong to only one log. A source registered under another
+                    ' log is removed here and recreated below. If the log name cannot be read, MyLog
+                    ' stays empty and the source is removed as well.
+                    If MyLog <> "KHBlobUploaderServiceLog" Then System.Diagnostics.EventLog.DeleteEventSource("KHBlobUploaderService")
+                End If
 
-            ' Creating an event source requires administrative rights. Only the creation and
-            ' writing of the entry are wrapped in Try, so a failure at this step reaches the
-            ' caller.
-            Dim objEventSourceCreationData As New System.Diagnostics.EventSourceCreationData("KHBlobUploaderService", "KHBlobUploaderServiceLog")
-            If Not System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
-                System.Diagnostics.EventLog.CreateEventSource(objEventSourceCreationData)
-            End If
+                ' Creating an event source requires administrative rights. A failure to check or
+                ' create the source is swallowed, and the write is still tried.
+                Dim objEventSourceCreationData As New System.Diagnostics.EventSourceCreationData("KHBlobUploaderService", "KHBlobUploaderServiceLog")
+                If Not System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
+                    System.Diagnostics.EventLog.CreateEventSource(objEventSourceCreationData)
+                End If
+            Catch
+            End Try
 
             Dim eventLog1 As System.Diagnostics.EventLog = Nothing
             ' A failed write is swallowed so that logging never interrupts the work being logged.
@@ -152,19 +154,22 @@ Public Class Globals
     Public Shared Sub WriteEventLogError(ByVal sEntry As String, ByVal ex As Exception)
 
             If Application.bRunningInService Then
-                If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
-                    Dim MyLog As String = ""
-                    Try
-                        MyLog = System.Diagnostics.EventLog.LogNameFromSourceName("KHBlobUploaderService", System.Environment.MachineName)
-                    Catch
-                    End Try
-                    If MyLog <> "KHBlobUploaderServiceLog" Then System.Diagnostics.EventLog.DeleteEventSource("KHBlobUploaderService")
-                End If
+                Try
+                    If System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
+                        Dim MyLog As String = ""
+                        Try
+                            MyLog = System.Diagnostics.EventLog.LogNameFromSourceName("KHBlobUploaderService", System.Environment.MachineName)
+                        Catch
+                        End Try
+                        If MyLog <> "KHBlobUploaderServiceLog" Then System.Diagnostics.EventLog.DeleteEventSource("KHBlobUploaderService")
+                    End If
 
-                Dim objEventSourceCreationData As New System.Diagnostics.EventSourceCreationData("KHBlobUploaderService", "KHBlobUploaderServiceLog")
-                If Not System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
-                    System.Diagnostics.EventLog.CreateEventSource(objEventSourceCreationData)
-                End If
+                    Dim objEventSourceCreationData As New System.Diagnostics.EventSourceCreationData("KHBlobUploaderService", "KHBlobUploaderServiceLog")
+                    If Not System.Diagnostics.EventLog.SourceExists("KHBlobUploaderService") Then
+                        System.Diagnostics.EventLog.CreateEventSource(objEventSourceCreationData)
+                    End If
+                Catch
+                End Try
 
                 Dim eventLog1 As System.Diagnostics.EventLog = Nothing
                 Try
