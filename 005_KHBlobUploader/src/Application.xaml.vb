@@ -568,7 +568,7 @@ Partial Public Class Application
                     End Try
                     If Not (aDeletedItemVersions Is Nothing) Then
                         For Each aDeletedItemVersion As DeletedItemVersion In aDeletedItemVersions
-                            Dim sVersionLocalFileExtension As String = Path.GetExtension(aDeletedItemVersion.FilePath).ToLower()
+                            Dim sVersionLocalFileExtension As String = Path.GetExtension(aDeletedItemVersion.FilePath)
 
                             bFileExists = False
                             Try
@@ -584,13 +584,11 @@ Partial Public Class Application
                             End If
 
                             Dim sVersionAzureContainer = "clientdocumentversions"
-                            ' A version's blob name is built by replacing the lowercased local
-                            ' extension inside BlobPath. With BlobPath "42\1001.docx" and version
-                            ' 2 stored as .doc, this gives "42\1001_V2.doc". Replace is
-                            ' case-sensitive and changes every occurrence, so BlobPath must
-                            ' contain that extension exactly once and in lower case to match the
-                            ' names used at upload.
-                            Dim sVersionAzurePath As String = sAzurePath.Replace(sLocalFileExtension, "_V" & aDeletedItemVersion.Version.ToString() & sVersionLocalFileExtension)
+                            ' A version's blob name is BlobPath without its local extension, then
+                            ' "_V", the version and the version's own extension, as at upload. With
+                            ' BlobPath "42\1001.docx" and version 2 stored as .doc, this gives
+                            ' "42\1001_V2.doc".
+                            Dim sVersionAzurePath As String = sAzurePath.Substring(0, sAzurePath.Length - sLocalFileExtension.Length) & "_V" & aDeletedItemVersion.Version.ToString() & sVersionLocalFileExtension
 
                             azureResult = Nothing
                             Try
@@ -665,7 +663,7 @@ Partial Public Class Application
                         End Try
                         If Not (aDeletedItemVersions Is Nothing) Then
                             For Each aDeletedItemVersion As DeletedItemVersion In aDeletedItemVersions
-                                Dim sVersionLocalFileExtension As String = Path.GetExtension(aDeletedItemVersion.FilePath).ToLower()
+                                Dim sVersionLocalFileExtension As String = Path.GetExtension(aDeletedItemVersion.FilePath)
 
                                 bFileExists = False
                                 Try
@@ -681,7 +679,7 @@ Partial Public Class Application
                                 End If
 
                                 Dim sVersionAzureContainer = "clientdocumentversions"
-                                Dim sVersionAzurePath As String = sAzurePath.Replace(sLocalFileExtension, "_V" & aDeletedItemVersion.Version.ToString() & sVersionLocalFileExtension)
+                                Dim sVersionAzurePath As String = sAzurePath.Substring(0, sAzurePath.Length - sLocalFileExtension.Length) & "_V" & aDeletedItemVersion.Version.ToString() & sVersionLocalFileExtension
 
                                 azureResult = Nothing
                                 Try

@@ -27,6 +27,7 @@ Public Class DBCode
             End Try
 
         End Try
+        If PCon Is Nothing Then Return Nothing
 
         ' The transaction only carries the ReadUncommitted level, so the read can see rows other
         ' sessions have not committed yet, and it does not wait on their locks.
@@ -361,6 +362,7 @@ Public Class DBCode
             End Try
 
         End Try
+        If PCon Is Nothing Then Return Nothing
 
         Dim Trans As OleDbTransaction = PCon.BeginTransaction
         Dim cmdUpdate As OleDbCommand = Nothing
@@ -442,6 +444,7 @@ Public Class DBCode
             End Try
 
         End Try
+        If PCon Is Nothing Then Return Nothing
 
         Dim Trans As OleDbTransaction = PCon.BeginTransaction
         Dim cmdUpdate As OleDbCommand = Nothing

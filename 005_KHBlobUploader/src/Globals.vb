@@ -85,6 +85,8 @@ Public Class Globals
                 End Try
             End If
 
+            regEvlavel.Close()
+            regSoftware.Close()
             Return regKHBlobUploaderServices
     End Function
     ''' <summary>
@@ -579,6 +581,7 @@ Public Class Globals
     ''' </summary>
     Public Shared Function CreateATempFolder(ByVal bClear As Boolean) As String
         Dim sBasePath As String = EvlavelTempFolderPath
+        If sBasePath = "" Then Return ""
 
         Dim sFolder As String
 

@@ -3,8 +3,8 @@ Imports System.Resources
 Public Class ResCode
 
     ''' <summary>
-    ''' Returns "" when the identifier is empty, the assembly name cannot be read or the resource
-    ''' set cannot be opened.
+    ''' Returns "" when the identifier is empty or not in the resource set, the assembly name
+    ''' cannot be read or the resource set cannot be opened.
     ''' </summary>
     Friend Shared Function GetSQLStatement(sIdentifier As String, ParamArray sValues As String()) As String
         ' Pass in the Value name as it appears in the resx file
@@ -38,6 +38,7 @@ Public Class ResCode
         Catch ex As Exception
             Return ""
         End Try
+        If sSQLStatement Is Nothing Then Return ""
 
         Dim nParams As Integer = sValues.Length
         Dim nValue As Integer
