@@ -254,6 +254,8 @@ namespace KHNetworkSecurity
             }
             catch (Exception ex13)
             {
+                // An ACL failure after impersonation began must not leave the thread impersonating.
+                impersonationClass?.Dispose();
                 ProjectData.SetProjectError(ex13);
                 Exception ex14 = ex13;
                 LogDebugErrorEventHandler logDebugErrorEventHandler3 = LogDebugErrorEvent;
@@ -764,6 +766,7 @@ namespace KHNetworkSecurity
             }
             catch (Exception ex17)
             {
+                impersonationClass?.Dispose();
                 ProjectData.SetProjectError(ex17);
                 Exception ex18 = ex17;
                 ProjectData.ClearProjectError();
@@ -811,26 +814,32 @@ namespace KHNetworkSecurity
             }
             if (kHData != null)
             {
-                // The connection is closed and the data object disposed only after the procedure
-                // returns. Errors in that cleanup are swallowed.
-                kHData.ExecuteNonQuery("[dbo].[ky_NETSPUndoCheckout]", param, false);
+                // The connection is closed and the data object disposed once the procedure
+                // returns or throws. Errors in that cleanup are swallowed.
                 try
                 {
-                    kHData.CloseConnection();
+                    kHData.ExecuteNonQuery("[dbo].[ky_NETSPUndoCheckout]", param, false);
                 }
-                catch (Exception ex2)
+                finally
                 {
-                    ProjectData.SetProjectError(ex2);
-                    ProjectData.ClearProjectError();
-                }
-                try
-                {
-                    kHData.Dispose();
-                }
-                catch (Exception ex3)
-                {
-                    ProjectData.SetProjectError(ex3);
-                    ProjectData.ClearProjectError();
+                    try
+                    {
+                        kHData.CloseConnection();
+                    }
+                    catch (Exception ex2)
+                    {
+                        ProjectData.SetProjectError(ex2);
+                        ProjectData.ClearProjectError();
+                    }
+                    try
+                    {
+                        kHData.Dispose();
+                    }
+                    catch (Exception ex3)
+                    {
+                        ProjectData.SetProjectError(ex3);
+                        ProjectData.ClearProjectError();
+                    }
                 }
                 kHData = null;
             }

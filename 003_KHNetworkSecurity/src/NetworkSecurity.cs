@@ -396,6 +396,12 @@ namespace KHNetworkSecurity
                 }
                 else
                 {
+                    // Without its local path recorded, the checkout is undone like a failed copy.
+                    try
+                    {
+                        UndoCheckoutByTrackReference(nTrackReference, sCurrentHandler);
+                    }
+                    catch { }
                     return string.Empty;
                 }
             }

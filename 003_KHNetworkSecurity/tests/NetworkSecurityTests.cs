@@ -86,6 +86,11 @@ namespace KHNetworkSecurity.Tests
 
             NetworkSecurity.UndoCheckoutByTrackReference(1, "UH");
             Assert.Equal("", CheckoutColumn("Handler"));
+
+            // A local path too long to be recorded leaves no checkout behind.
+            NetworkSecurity.LocalPath = Path.Combine(msRoot, new string('l', 200), new string('l', 200), new string('l', 200));
+            Assert.Equal("", NetworkSecurity.FileCheckout(msFile, null, "UH", ref nTrackReference, ref nVersion));
+            Assert.Equal("", CheckoutColumn("Handler"));
         }
 
         private static string CheckoutColumn(string sColumn)
