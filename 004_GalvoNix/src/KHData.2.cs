@@ -688,6 +688,7 @@ namespace GalvoNix
             }
             catch (Exception ex)
             {
+                oSQLCommand.Dispose();
                 // On a connection that is still open, the statement reached the server and may
                 // have taken effect, so it is logged and thrown, not run again.
                 if (oConn.State == System.Data.ConnectionState.Open)
@@ -701,10 +702,8 @@ namespace GalvoNix
                         // ignore
                     }
                     msError += "\r\n" + ex.ToString() + " - " + ex.Message;
-                    oSQLCommand.Dispose();
                     throw;
                 }
-                oSQLCommand.Dispose();
                 //close existing connection
                 try
                 {
