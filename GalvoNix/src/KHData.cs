@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Data;
-using System.Data.SqlClient;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 using Microsoft.Win32;
@@ -51,7 +50,7 @@ namespace GalvoNix
 			{
 				msExePath = "";
 			}
-			if (Operators.CompareString(msExePath, "", false) == 0)
+			if (msExePath == "")
 			{
 				msEvlavelSAMIni = "";
 			}
@@ -60,7 +59,7 @@ namespace GalvoNix
 				if (string.IsNullOrEmpty(msEvlavelSAMIni))
 				{
 					msEvlavelSAMIni = msExePath;
-					if (Operators.CompareString(Strings.Right(msEvlavelSAMIni, 1), @"\", false) != 0)
+					if (Strings.Right(msEvlavelSAMIni, 1) != @"\")
 					{
 						msEvlavelSAMIni += @"\";
 					}
@@ -72,7 +71,7 @@ namespace GalvoNix
 				}
 			}
 			mbWindowsLogon = false;
-			if (Operators.CompareString(msEvlavelSAMIni, "", false) == 0)
+			if (msEvlavelSAMIni == "")
 			{
 				msEvlavelServer = "";
 				msGalvoNixbase = "";
@@ -104,11 +103,8 @@ namespace GalvoNix
 					}
 					catch (Exception ex)
 					{
-						ProjectData.SetProjectError(ex);
-						Exception ex2 = ex;
-						msError = msError + "\r\n" + ex2.ToString() + " - " + ex2.Message;
+						msError = msError + "\r\n" + ex.ToString() + " - " + ex.Message;
 						msDBType = "";
-						ProjectData.ClearProjectError();
 						return;
 					}
 					if (string.IsNullOrEmpty(msDBType))
@@ -124,7 +120,7 @@ namespace GalvoNix
 				}
 				else
 				{
-					bAzure = (Operators.CompareString(msDBType, "SQL", false) != 0 | (Operators.CompareString(msDBType, "AzureSQL", false) == 0));
+					bAzure = (msDBType != "SQL" | msDBType == "AzureSQL");
 				}
 				if (bAzure)
 				{
@@ -143,17 +139,15 @@ namespace GalvoNix
 						{
 							sRestValue = Strings.Space(256);
 							nSize = 256;
-							lpDefault = "database";
-							lpSectionName = "RestAPI";
-							lpKeyName = "";
-							nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sRestValue, nSize, ref msEvlavelSAMIni);
+							lpSectionName = "database";
+							lpKeyName = "RestAPI";
+							lpDefault = "";
+							nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sRestValue, nSize, ref msEvlavelSAMIni);
 							sRestValue = Strings.Left(sRestValue, nLength);
 						}
-						catch (Exception ex3)
+						catch (Exception)
 						{
-							ProjectData.SetProjectError(ex3);
 							sRestValue = string.Empty;
-							ProjectData.ClearProjectError();
 						}
 						if (!string.IsNullOrEmpty(sRestValue))
 						{
@@ -162,17 +156,15 @@ namespace GalvoNix
 							{
 								sRestValue = Strings.Space(256);
 								nSize = 256;
-								lpKeyName = "database";
-								lpSectionName = "RestPort";
+								lpSectionName = "database";
+								lpKeyName = "RestPort";
 								lpDefault = "";
-								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref sRestValue, nSize, ref msEvlavelSAMIni);
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sRestValue, nSize, ref msEvlavelSAMIni);
 								sRestValue = Strings.Left(sRestValue, nLength);
 							}
-							catch (Exception ex4)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex4);
 								sRestValue = string.Empty;
-								ProjectData.ClearProjectError();
 							}
 							if (!string.IsNullOrEmpty(sRestValue))
 							{
@@ -192,7 +184,7 @@ namespace GalvoNix
 							if (!string.IsNullOrEmpty(sAzureServer))
 							{
 								msAzureServer = sAzureServer;
-								if (Operators.CompareString(sAzurePort, string.Empty, false) != 0)
+								if (!string.IsNullOrEmpty(sAzurePort))
 								{
 									msAzurePort = sAzurePort;
 								}
@@ -237,17 +229,15 @@ namespace GalvoNix
 							{
 								sAzureServer = Strings.Space(256);
 								nSize = 256;
-								lpDefault = "database";
-								lpSectionName = "AzureServer";
-								lpKeyName = "";
-								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sAzureServer, nSize, ref msEvlavelSAMIni);
+								lpSectionName = "database";
+								lpKeyName = "AzureServer";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sAzureServer, nSize, ref msEvlavelSAMIni);
 								sAzureServer = Strings.Left(sAzureServer, nLength);
 							}
-							catch (Exception ex5)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex5);
 								sAzureServer = string.Empty;
-								ProjectData.ClearProjectError();
 							}
 						}
 						if (!string.IsNullOrEmpty(sAzureServer))
@@ -265,17 +255,15 @@ namespace GalvoNix
 							{
 								sAzureDBName = Strings.Space(256);
 								nSize = 256;
-								lpKeyName = "database";
-								lpSectionName = "AzureDBName";
+								lpSectionName = "database";
+								lpKeyName = "AzureDBName";
 								lpDefault = "";
-								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref sAzureDBName, nSize, ref msEvlavelSAMIni);
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sAzureDBName, nSize, ref msEvlavelSAMIni);
 								sAzureDBName = Strings.Left(sAzureDBName, nLength);
 							}
-							catch (Exception ex6)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex6);
 								sAzureDBName = string.Empty;
-								ProjectData.ClearProjectError();
 							}
 						}
 						if (!string.IsNullOrEmpty(sAzureDBName))
@@ -293,17 +281,15 @@ namespace GalvoNix
 							{
 								sAzureDBUserName = Strings.Space(256);
 								nSize = 256;
-								lpDefault = "database";
-								lpSectionName = "AzureDBUserName";
-								lpKeyName = "";
-								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sAzureDBUserName, nSize, ref msEvlavelSAMIni);
+								lpSectionName = "database";
+								lpKeyName = "AzureDBUserName";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sAzureDBUserName, nSize, ref msEvlavelSAMIni);
 								sAzureDBUserName = Strings.Left(sAzureDBUserName, nLength);
 							}
-							catch (Exception ex7)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex7);
 								sAzureDBUserName = string.Empty;
-								ProjectData.ClearProjectError();
 							}
 						}
 						if (!string.IsNullOrEmpty(sAzureDBUserName))
@@ -320,17 +306,15 @@ namespace GalvoNix
 							{
 								sAzureDBUserPwd = Strings.Space(256);
 								nSize = 256;
-								lpDefault = "database";
-								lpSectionName = "AzureDBUserPwd";
-								lpKeyName = "";
-								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sAzureDBUserPwd, nSize, ref msEvlavelSAMIni);
+								lpSectionName = "database";
+								lpKeyName = "AzureDBUserPwd";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sAzureDBUserPwd, nSize, ref msEvlavelSAMIni);
 								sAzureDBUserPwd = Strings.Left(sAzureDBUserPwd, nLength);
 							}
-							catch (Exception ex8)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex8);
 								sAzureDBUserPwd = string.Empty;
-								ProjectData.ClearProjectError();
 							}
 						}
 						if (!string.IsNullOrEmpty(sAzureDBUserPwd))
@@ -351,19 +335,17 @@ namespace GalvoNix
 					{
 						strValue = Strings.Space(256);
 						nSize = 256;
-						lpKeyName = "database";
-						lpSectionName = "WindowsLogon";
+						lpSectionName = "database";
+						lpKeyName = "WindowsLogon";
 						lpDefault = "";
-						nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref strValue, nSize, ref msEvlavelSAMIni);
+						nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref strValue, nSize, ref msEvlavelSAMIni);
 						strValue = Strings.Left(strValue, nLength);
 					}
-					catch (Exception ex9)
+					catch (Exception)
 					{
-						ProjectData.SetProjectError(ex9);
 						strValue = "0";
-						ProjectData.ClearProjectError();
 					}
-					if (Operators.CompareString(strValue, "1", false) == 0)
+					if (strValue == "1")
 					{
 						mbWindowsLogon = true;
 					}
@@ -373,17 +355,15 @@ namespace GalvoNix
 					{
 						sEvlavelUser = Strings.Space(256);
 						nSize = 256;
-						lpDefault = "database";
-						lpSectionName = "evlavel";
-						lpKeyName = "";
-						nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref sEvlavelUser, nSize, ref msEvlavelSAMIni);
+						lpSectionName = "database";
+						lpKeyName = "evlavel";
+						lpDefault = "";
+						nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sEvlavelUser, nSize, ref msEvlavelSAMIni);
 						sEvlavelUser = Strings.Left(sEvlavelUser, nLength);
 					}
-					catch (Exception ex10)
+					catch (Exception)
 					{
-						ProjectData.SetProjectError(ex10);
 						sEvlavelUser = string.Empty;
-						ProjectData.ClearProjectError();
 					}
 					if (string.IsNullOrEmpty(sEvlavelUser))
 					{
@@ -399,17 +379,15 @@ namespace GalvoNix
 					{
 						sTdf = Strings.Space(256);
 						nSize = 256;
-						lpKeyName = "database";
-						lpSectionName = "tdf";
+						lpSectionName = "database";
+						lpKeyName = "tdf";
 						lpDefault = "";
-						nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref sTdf, nSize, ref msEvlavelSAMIni);
+						nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sTdf, nSize, ref msEvlavelSAMIni);
 						sTdf = Strings.Left(sTdf, nLength);
 					}
-					catch (Exception ex11)
+					catch (Exception)
 					{
-						ProjectData.SetProjectError(ex11);
 						sTdf = string.Empty;
-						ProjectData.ClearProjectError();
 					}
 					if (string.IsNullOrEmpty(sTdf))
 					{
@@ -430,16 +408,13 @@ namespace GalvoNix
 						nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msEvlavelServer, nSize, ref msEvlavelSAMIni);
 						msEvlavelServer = Strings.Left(msEvlavelServer, nLength);
 					}
-					catch (Exception ex12)
+					catch (Exception ex)
 					{
-						ProjectData.SetProjectError(ex12);
-						Exception ex13 = ex12;
-						msError = msError + "\r\n" + ex13.ToString() + " - " + ex13.Message;
+						msError = msError + "\r\n" + ex.ToString() + " - " + ex.Message;
 						msEvlavelServer = "";
-						ProjectData.ClearProjectError();
 						return;
 					}
-					if (Operators.CompareString(msEvlavelServer, "", false) == 0)
+					if (msEvlavelServer == "")
 					{
 						msError += "Read was not successful. No error returned.";
 					}
@@ -456,16 +431,13 @@ namespace GalvoNix
 							nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msGalvoNixbase, nSize, ref msEvlavelSAMIni);
 							msGalvoNixbase = Strings.Left(msGalvoNixbase, nLength);
 						}
-						catch (Exception ex14)
+						catch (Exception ex)
 						{
-							ProjectData.SetProjectError(ex14);
-							Exception ex15 = ex14;
-							msError = msError + "\r\n" + ex15.ToString() + " - " + ex15.Message;
+							msError = msError + "\r\n" + ex.ToString() + " - " + ex.Message;
 							msGalvoNixbase = "";
-							ProjectData.ClearProjectError();
 							return;
 						}
-						if (Operators.CompareString(msGalvoNixbase, "", false) == 0)
+						if (msGalvoNixbase == "")
 						{
 							msError += "Read was not successful. No error returned.";
 						}
@@ -476,36 +448,31 @@ namespace GalvoNix
 							{
 								msEvlavelPort = Strings.Space(256);
 								nSize = 256;
-								lpKeyName = "database";
-								lpSectionName = "port";
+								lpSectionName = "database";
+								lpKeyName = "port";
 								lpDefault = "";
-								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref msEvlavelPort, nSize, ref msEvlavelSAMIni);
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msEvlavelPort, nSize, ref msEvlavelSAMIni);
 								msEvlavelPort = Strings.Left(msEvlavelPort, nLength);
 							}
-							catch (Exception ex16)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex16);
 								msEvlavelPort = "";
-								ProjectData.ClearProjectError();
 							}
 							SetKHError(KHData.KHErrorCodes.NoConnectionInfo, "Trying to read Document Naming Method");
 							try
 							{
 								nSize = 256;
 								msDocumentNamingMethod = Strings.Space(256);
-								lpDefault = "case";
-								lpSectionName = "documentnamingmethod";
-								lpKeyName = "";
-								nLength = GetPrivateProfileString(ref lpDefault, ref lpSectionName, ref lpKeyName, ref msDocumentNamingMethod, nSize, ref msEvlavelSAMIni);
+								lpSectionName = "case";
+								lpKeyName = "documentnamingmethod";
+								lpDefault = "";
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msDocumentNamingMethod, nSize, ref msEvlavelSAMIni);
 								msDocumentNamingMethod = Strings.Left(msDocumentNamingMethod, nLength);
 							}
-							catch (Exception ex18)
+							catch (Exception ex)
 							{
-								ProjectData.SetProjectError(ex18);
-								Exception ex19 = ex18;
-								msError = msError + "\r\n" + ex19.ToString() + " - " + ex19.Message;
+								msError = msError + "\r\n" + ex.ToString() + " - " + ex.Message;
 								msDocumentNamingMethod = "";
-								ProjectData.ClearProjectError();
 								return;
 							}
 							if (string.IsNullOrEmpty(msEvlavelServer))
@@ -535,39 +502,35 @@ namespace GalvoNix
 							{
 								msIsolationLevel = Strings.Space(256);
 								nSize = 256;
-								lpKeyName = "database";
-								lpSectionName = "ISOLATION_LEVEL";
+								lpSectionName = "database";
+								lpKeyName = "ISOLATION_LEVEL";
 								lpDefault = "READ UNCOMMITTED";
-								nLength = GetPrivateProfileString(ref lpKeyName, ref lpSectionName, ref lpDefault, ref msIsolationLevel, nSize, ref msEvlavelSAMIni);
+								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref msIsolationLevel, nSize, ref msEvlavelSAMIni);
 								msIsolationLevel = Strings.Left(msIsolationLevel, nLength);
 							}
-							catch (Exception ex20)
+							catch (Exception ex)
 							{
-								ProjectData.SetProjectError(ex20);
-								Exception ex21 = ex20;
-								msError = msError + "\r\n" + ex21.ToString() + " - " + ex21.Message;
+								msError = msError + "\r\n" + ex.ToString() + " - " + ex.Message;
 								msIsolationLevel = "READ UNCOMMITTED";
-								ProjectData.ClearProjectError();
 							}
 							msIsolationLevel = msIsolationLevel.ToUpper();
-							string sIsolationLevel = msIsolationLevel;
-							if (Operators.CompareString(sIsolationLevel, "READ COMMITTED", false) == 0)
+							if (msIsolationLevel == "READ COMMITTED")
 							{
 								moIsolationLevel = System.Data.IsolationLevel.ReadCommitted;
 							}
-							else if (Operators.CompareString(sIsolationLevel, "READ UNCOMMITTED", false) == 0)
+							else if (msIsolationLevel == "READ UNCOMMITTED")
 							{
 								moIsolationLevel = System.Data.IsolationLevel.ReadUncommitted;
 							}
-							else if (Operators.CompareString(sIsolationLevel, "REPEATABLE READ", false) == 0)
+							else if (msIsolationLevel == "REPEATABLE READ")
 							{
 								moIsolationLevel = System.Data.IsolationLevel.RepeatableRead;
 							}
-							else if (Operators.CompareString(sIsolationLevel, "SERIALIZABLE", false) == 0)
+							else if (msIsolationLevel == "SERIALIZABLE")
 							{
 								moIsolationLevel = System.Data.IsolationLevel.Serializable;
 							}
-							else if (Operators.CompareString(sIsolationLevel, "SNAPSHOT", false) == 0)
+							else if (msIsolationLevel == "SNAPSHOT")
 							{
 								moIsolationLevel = System.Data.IsolationLevel.Snapshot;
 							}
@@ -588,13 +551,10 @@ namespace GalvoNix
 								nLength = GetPrivateProfileString(ref lpSectionName, ref lpKeyName, ref lpDefault, ref sLockTimeout, nSize, ref msEvlavelSAMIni);
 								sLockTimeout = Strings.Left(sLockTimeout, nLength);
 							}
-							catch (Exception ex22)
+							catch (Exception ex)
 							{
-								ProjectData.SetProjectError(ex22);
-								Exception ex23 = ex22;
-								msError = msError + "\r\n" + ex23.ToString() + " - " + ex23.Message;
+								msError = msError + "\r\n" + ex.ToString() + " - " + ex.Message;
 								sLockTimeout = "0";
-								ProjectData.ClearProjectError();
 							}
 							try
 							{
@@ -604,10 +564,8 @@ namespace GalvoNix
 									mnCommandTimeout = 0;
 								}
 							}
-							catch (Exception ex24)
+							catch (Exception)
 							{
-								ProjectData.SetProjectError(ex24);
-								ProjectData.ClearProjectError();
 							}
 							if (bConnectionFound)
 							{
@@ -630,11 +588,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey == null)
@@ -644,11 +600,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex2)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex2);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey == null)
@@ -658,11 +612,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex3)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex3);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey == null)
@@ -672,11 +624,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex4)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex4);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey == null)
@@ -686,11 +636,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex5)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex5);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey == null)
@@ -700,11 +648,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex6)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex6);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey == null)
@@ -714,11 +660,9 @@ namespace GalvoNix
 				{
 					registryKey = Registry.ClassesRoot.OpenSubKey(result, RegistryKeyPermissionCheck.ReadSubTree);
 				}
-				catch (Exception ex7)
+				catch (Exception)
 				{
-					ProjectData.SetProjectError(ex7);
 					registryKey = null;
-					ProjectData.ClearProjectError();
 				}
 			}
 			if (registryKey != null)
@@ -753,7 +697,7 @@ namespace GalvoNix
 			}
 			if (!string.IsNullOrEmpty(msDBType))
 			{
-				if (Operators.CompareString(msDBType, "SQL", false) != 0 | Operators.CompareString(msDBType, "AzureSQL", false) == 0)
+				if (msDBType != "SQL" | msDBType == "AzureSQL")
 				{
 					msConnectionString = string.Format("Provider=" + msProvider + ";Server=tcp:{3}{4};Initial Catalog={2};Persist Security Info=True;User ID={1};Password={0};MultipleActiveResultSets=True;Encrypt=True;TrustServerCertificate=False;Connection Timeout=30;Pooling=True;", new object[]
 					{
@@ -780,7 +724,7 @@ namespace GalvoNix
 			{
 				msConnectionString = msConnectionString + "Uid=" + msEvlavelUser + ";Pwd=" + msEvlavelPassword + ";";
 			}
-			if (Operators.CompareString(msProvider, "MSOLEDBSQL", false) == 0 || msProvider.IndexOf("SQLNCLI") == 0)
+			if (msProvider == "MSOLEDBSQL" || msProvider.IndexOf("SQLNCLI") == 0)
 			{
 				msConnectionString += "MARS Connection=True;";
 			}

@@ -217,7 +217,7 @@ namespace GalvoNix
                 {
                     moRow = null;
                 }
-                catch (Exception exCancelEdit)
+                catch (Exception exClearRow)
                 {
                 }
             }
