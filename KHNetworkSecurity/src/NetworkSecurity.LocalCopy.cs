@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Data.OleDb;
 using System.IO;
-using System.Runtime.CompilerServices;
 using System.Security.AccessControl;
 using System.Security.Principal;
 using System.Security.Permissions;
@@ -25,18 +24,18 @@ namespace KHNetworkSecurity
         /// </summary>
         public static string FileGetLocal(string sFile, object oOwnerWindow, string sCurrentHandler)
         {
-            // This is the identity name, not a file name. It is read before impersonation begins.
+            // The user's identity name is read before impersonation begins.
             // Under impersonation, WindowsIdentity.GetCurrent would return the impersonated
             // account, and the grant at the end would go to the wrong user.
-            string FileName = null;
+            string sUserName = null;
             try
             {
-                FileName = WindowsIdentity.GetCurrent().Name;
+                sUserName = WindowsIdentity.GetCurrent().Name;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 // An empty account name is passed on as is to the access rule further down.
-                FileName = string.Empty;
+                sUserName = string.Empty;
             }
             try
             {
@@ -53,159 +52,119 @@ namespace KHNetworkSecurity
             }
             catch (Exception ex)
             {
-                LogHandledErrorEventHandler logErrorEventHandler = LogHandledErrorEvent;
-                if (logErrorEventHandler != null)
-                {
-                    logErrorEventHandler(ex);
-                }
+                LogHandledErrorEvent?.Invoke(ex);
                 return string.Empty;
             }
             // LocalPath is the shared root. Each checkout gets its own subfolder below it.
-            string text = LocalPath;
+            string sLocalPath = LocalPath;
             try
             {
-                if (!DirectoryExists(text))
+                if (!DirectoryExists(sLocalPath))
                 {
-                    DirectoryCreate(text);
+                    DirectoryCreate(sLocalPath);
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                LogDebugErrorEventHandler logDebugErrorEventHandler = LogDebugErrorEvent;
-                if (logDebugErrorEventHandler != null)
-                {
-                    logDebugErrorEventHandler(ex2, "Globals.CheckoutDocument", "Create Checkout Folder");
-                }
-                CannotCheckoutDocumentCreateFolderEventHandler cannotCheckoutDocumentCreateFolderEventHandler = CannotCheckoutDocumentCreateFolderEvent;
-                if (cannotCheckoutDocumentCreateFolderEventHandler != null)
-                {
-                    int num = 0;
-                    cannotCheckoutDocumentCreateFolderEventHandler(RuntimeHelpers.GetObjectValue(oOwnerWindow), text, ex2.Message, ref num);
-                }
+                LogDebugErrorEvent?.Invoke(ex, "Globals.CheckoutDocument", "Create Checkout Folder");
+                int nResult = 0;
+                CannotCheckoutDocumentCreateFolderEvent?.Invoke(oOwnerWindow, sLocalPath, ex.Message, ref nResult);
                 return string.Empty;
             }
             // This rechecks the folder, because DirectoryCreate can return without throwing and
             // still leave no folder behind.
-            if (!DirectoryExists(text))
+            if (!DirectoryExists(sLocalPath))
             {
-                CannotCheckoutDocumentCreateFolderEventHandler cannotCheckoutDocumentCreateFolderEventHandler2 = CannotCheckoutDocumentCreateFolderEvent;
-                if (cannotCheckoutDocumentCreateFolderEventHandler2 != null)
-                {
-                    int num2 = 0;
-                    cannotCheckoutDocumentCreateFolderEventHandler2(RuntimeHelpers.GetObjectValue(oOwnerWindow), text, "Folder was not created. No errors were reported", ref num2);
-                }
+                int nResult = 0;
+                CannotCheckoutDocumentCreateFolderEvent?.Invoke(oOwnerWindow, sLocalPath, "Folder was not created. No errors were reported", ref nResult);
                 return string.Empty;
             }
             // Access on the root is set before creating the subfolder, so the subfolder can be
             // created and written in the steps that follow.
-            DirectorySetAccessToCDUser(text);
+            DirectorySetAccessToCDUser(sLocalPath);
             ImpersonationClass impersonationClass = null;
             // The folder is named from the clock tick count, for example "Local" followed by the
             // digits of DateTime.Now.Ticks. Each call normally gets a separate folder. Two calls
             // in the same tick would share one folder, because an existing folder is reused.
-            text = Path.Combine(text, "Local" + DateTime.Now.Ticks.ToString());
+            sLocalPath = Path.Combine(sLocalPath, "Local" + DateTime.Now.Ticks.ToString());
             try
             {
-                if (!DirectoryExists(text))
+                if (!DirectoryExists(sLocalPath))
                 {
-                    DirectoryCreate(text);
+                    DirectoryCreate(sLocalPath);
                 }
             }
-            catch (Exception ex3)
+            catch (Exception ex)
             {
-                LogDebugErrorEventHandler logDebugErrorEventHandler2 = LogDebugErrorEvent;
-                if (logDebugErrorEventHandler2 != null)
-                {
-                    logDebugErrorEventHandler2(ex3, "Globals.CheckoutDocument", "Create Checkout Folder");
-                }
-                CannotCheckoutDocumentCreateFolderEventHandler cannotCheckoutDocumentCreateFolderEventHandler3 = CannotCheckoutDocumentCreateFolderEvent;
-                if (cannotCheckoutDocumentCreateFolderEventHandler3 != null)
-                {
-                    int num3 = 0;
-                    cannotCheckoutDocumentCreateFolderEventHandler3(RuntimeHelpers.GetObjectValue(oOwnerWindow), text, ex3.Message, ref num3);
-                }
+                LogDebugErrorEvent?.Invoke(ex, "Globals.CheckoutDocument", "Create Checkout Folder");
+                int nResult = 0;
+                CannotCheckoutDocumentCreateFolderEvent?.Invoke(oOwnerWindow, sLocalPath, ex.Message, ref nResult);
                 return string.Empty;
             }
-            if (!DirectoryExists(text))
+            if (!DirectoryExists(sLocalPath))
             {
-                CannotCheckoutDocumentCreateFolderEventHandler cannotCheckoutDocumentCreateFolderEventHandler4 = CannotCheckoutDocumentCreateFolderEvent;
-                if (cannotCheckoutDocumentCreateFolderEventHandler4 != null)
-                {
-                    int num4 = 0;
-                    cannotCheckoutDocumentCreateFolderEventHandler4(RuntimeHelpers.GetObjectValue(oOwnerWindow), text, "Folder was not created. No errors were reported", ref num4);
-                }
+                int nResult = 0;
+                CannotCheckoutDocumentCreateFolderEvent?.Invoke(oOwnerWindow, sLocalPath, "Folder was not created. No errors were reported", ref nResult);
                 return string.Empty;
             }
             // Access on the subfolder must be granted before FileCopy writes into it. It is
             // restricted again only after the copy and the timestamps are done.
-            DirectorySetAccessToCDUser(text);
-            text = Path.Combine(text, Path.GetFileName(sFile));
+            DirectorySetAccessToCDUser(sLocalPath);
+            sLocalPath = Path.Combine(sLocalPath, Path.GetFileName(sFile));
             try
             {
                 // The copied file keeps the source's name inside the tick folder.
-                FileCopy(sFile, false, text, false, false);
+                FileCopy(sFile, false, sLocalPath, false, false);
                 // Each timestamp is read and written in its own try block, so one failure does not
                 // stop the others. If a read fails, the default DateTime is what gets written.
-                DateTime value = new DateTime();
-                DateTime value2 = new DateTime();
-                DateTime value3 = new DateTime();
+                DateTime creationTime = new DateTime();
+                DateTime lastAccessTime = new DateTime();
+                DateTime lastWriteTime = new DateTime();
                 try
                 {
-                    value = FileGetCreationTime(sFile);
+                    creationTime = FileGetCreationTime(sFile);
                 }
-                catch (Exception ex4)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex4);
-                    ProjectData.ClearProjectError();
-                }
-                try
-                {
-                    value2 = FileGetLastAccessTime(sFile);
-                }
-                catch (Exception ex5)
-                {
-                    ProjectData.SetProjectError(ex5);
-                    ProjectData.ClearProjectError();
                 }
                 try
                 {
-                    value3 = FileGetLastWriteTime(sFile);
+                    lastAccessTime = FileGetLastAccessTime(sFile);
                 }
-                catch (Exception ex6)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex6);
-                    ProjectData.ClearProjectError();
                 }
                 try
                 {
-                    FileSetCreationTime(text, value);
+                    lastWriteTime = FileGetLastWriteTime(sFile);
                 }
-                catch (Exception ex7)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex7);
-                    ProjectData.ClearProjectError();
                 }
                 try
                 {
-                    FileSetLastAccessTime(text, value2);
+                    FileSetCreationTime(sLocalPath, creationTime);
                 }
-                catch (Exception ex8)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex8);
-                    ProjectData.ClearProjectError();
                 }
                 try
                 {
-                    FileSetLastWriteTime(text, value3);
+                    FileSetLastAccessTime(sLocalPath, lastAccessTime);
                 }
-                catch (Exception ex9)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex9);
-                    ProjectData.ClearProjectError();
+                }
+                try
+                {
+                    FileSetLastWriteTime(sLocalPath, lastWriteTime);
+                }
+                catch (Exception)
+                {
                 }
                 // The folder is locked down to the security user only after the copy is complete.
                 // Doing it earlier would block the copy and the timestamp writes.
-                DirectoryRestrictAccessToCDUser(Path.GetDirectoryName(text));
+                DirectoryRestrictAccessToCDUser(Path.GetDirectoryName(sLocalPath));
                 // The ACL change on the copy runs as the client documents security account,
                 // because the folder was just restricted to that account.
                 impersonationClass = new ImpersonationClass("");
@@ -215,22 +174,18 @@ namespace KHNetworkSecurity
                     // runs under the caller's own identity.
                     impersonationClass.StartImpersonation(NetworkSecurity.ClientDocumentsSecurityUser, NetworkSecurity.ClientDocumentsSecurityDomain, NetworkSecurity.ClientDocumentsSecurityPassword);
                 }
-                catch (Exception ex10)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex10);
-                    ProjectData.ClearProjectError();
                 }
                 FileInfo fileInfo = null;
                 FileSecurity fileSecurity = null;
-                fileInfo = new FileInfo(text);
+                fileInfo = new FileInfo(sLocalPath);
                 try
                 {
                     fileSecurity = fileInfo.GetAccessControl();
                 }
-                catch (Exception ex11)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex11);
-                    ProjectData.ClearProjectError();
                 }
                 // When the existing ACL cannot be read, a blank FileSecurity is used instead, so
                 // AddAccessRule always has an object to work on.
@@ -240,51 +195,35 @@ namespace KHNetworkSecurity
                 }
                 // This gives the user captured at the start full control of the copied file only,
                 // not of the restricted folder.
-                fileSecurity.AddAccessRule(new FileSystemAccessRule(FileName, FileSystemRights.FullControl, AccessControlType.Allow));
+                fileSecurity.AddAccessRule(new FileSystemAccessRule(sUserName, FileSystemRights.FullControl, AccessControlType.Allow));
                 fileInfo.SetAccessControl(fileSecurity);
                 try
                 {
                     impersonationClass.Dispose();
                 }
-                catch (Exception ex12)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex12);
-                    ProjectData.ClearProjectError();
                 }
             }
-            catch (Exception ex13)
+            catch (Exception ex)
             {
                 // An ACL failure after impersonation began must not leave the thread impersonating.
                 impersonationClass?.Dispose();
-                ProjectData.SetProjectError(ex13);
-                Exception ex14 = ex13;
-                LogDebugErrorEventHandler logDebugErrorEventHandler3 = LogDebugErrorEvent;
-                if (logDebugErrorEventHandler3 != null)
-                {
-                    logDebugErrorEventHandler3(ex14, "Globals.CheckoutDocument", "Copy Local");
-                }
-                CannotCheckoutDocumentLocalCopyFailEventHandler cannotCheckoutDocumentLocalCopyFailEventHandler = CannotCheckoutDocumentLocalCopyFailEvent;
-                if (cannotCheckoutDocumentLocalCopyFailEventHandler != null)
-                {
-                    // The ref value passed back by handlers is not read afterwards.
-                    int num5 = 0;
-                    cannotCheckoutDocumentLocalCopyFailEventHandler(RuntimeHelpers.GetObjectValue(oOwnerWindow), text, ex14.Message, ref num5);
-                }
+                LogDebugErrorEvent?.Invoke(ex, "Globals.CheckoutDocument", "Copy Local");
+                // The ref value passed back by handlers is not read afterwards.
+                int nResult = 0;
+                CannotCheckoutDocumentLocalCopyFailEvent?.Invoke(oOwnerWindow, sLocalPath, ex.Message, ref nResult);
                 return string.Empty;
             }
             // This final existence check catches a copy that reported no error but produced no
             // file.
-            if (!FileExists(text))
+            if (!FileExists(sLocalPath))
             {
-                CannotCheckoutDocumentLocalCopyFailEventHandler cannotCheckoutDocumentLocalCopyFailEventHandler2 = CannotCheckoutDocumentLocalCopyFailEvent;
-                if (cannotCheckoutDocumentLocalCopyFailEventHandler2 != null)
-                {
-                    int num6 = 0;
-                    cannotCheckoutDocumentLocalCopyFailEventHandler2(RuntimeHelpers.GetObjectValue(oOwnerWindow), text, "No local copy created, no error reported.", ref num6);
-                }
+                int nResult = 0;
+                CannotCheckoutDocumentLocalCopyFailEvent?.Invoke(oOwnerWindow, sLocalPath, "No local copy created, no error reported.", ref nResult);
                 return string.Empty;
             }
-            return text;
+            return sLocalPath;
         }
 
         /// <summary>
@@ -300,9 +239,9 @@ namespace KHNetworkSecurity
             {
                 return string.Empty;
             }
-            string text = String.Empty;
-            string text2 = String.Empty;
-            string text3 = String.Empty;
+            string sBlobName = String.Empty;
+            string sFilePath = String.Empty;
+            string sType = String.Empty;
             OleDbParameter[] param = new OleDbParameter[2]
             {
                 new OleDbParameter("TrackReference", OleDbType.Integer)
@@ -323,10 +262,8 @@ namespace KHNetworkSecurity
             {
                 kHData = GetKHD();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
             }
             // Any failure to get the data object is swallowed and reported as an empty string.
             if (kHData == null)
@@ -338,10 +275,8 @@ namespace KHNetworkSecurity
             {
                 dataSet = kHData.FillDataSetWithoutTransaction("[dbo].[ky_NETSPGetAzureDATInfo]", param, false);
             }
-            catch (Exception ex2)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex2);
-                ProjectData.ClearProjectError();
             }
             if (dataSet != null)
             {
@@ -350,21 +285,21 @@ namespace KHNetworkSecurity
                 if (dataSet.Tables != null && dataSet.Tables.Count > 0 && dataSet.Tables[0].Rows != null && dataSet.Tables[0].Rows.Count > 0)
                 {
                     DataRow dataRow = dataSet.Tables[0].Rows[0];
-                    text2 = dataRow["FilePath"].ToString().Trim();
+                    sFilePath = dataRow["FilePath"].ToString().Trim();
                     // The blob name is MatterUniqueID\TrackReference plus the source extension.
                     // For example, matter "M1", reference 42 and "x.docx" give "M1\42.docx". An
                     // older version 3 gives "M1\42_V3.docx".
-                    text = dataRow["MatterUniqueID"].ToString().Trim() + "\\" + dataRow["TrackReference"].ToString().Trim();
+                    sBlobName = dataRow["MatterUniqueID"].ToString().Trim() + "\\" + dataRow["TrackReference"].ToString().Trim();
                     // The type is lowered here, so the "fol" comparisons below match regardless of
                     // the stored case.
-                    text3 = dataRow["Type"].ToString().Trim().ToLower();
+                    sType = dataRow["Type"].ToString().Trim().ToLower();
                     if (Conversions.ToBoolean(dataRow["IsCurrent"]))
                     {
-                        text += Path.GetExtension(text2);
+                        sBlobName += Path.GetExtension(sFilePath);
                     }
                     else
                     {
-                        text = text + "_V" + dataRow["RetrievedVersion"].ToString().Trim() + Path.GetExtension(text2);
+                        sBlobName = sBlobName + "_V" + dataRow["RetrievedVersion"].ToString().Trim() + Path.GetExtension(sFilePath);
                         isVersion = true;
                     }
                     dataRow = null;
@@ -373,10 +308,8 @@ namespace KHNetworkSecurity
                 {
                     dataSet.Dispose();
                 }
-                catch (Exception ex3)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex3);
-                    ProjectData.ClearProjectError();
                 }
                 dataSet = null;
             }
@@ -384,27 +317,25 @@ namespace KHNetworkSecurity
             {
                 kHData.Dispose();
             }
-            catch (Exception ex4)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex4);
-                ProjectData.ClearProjectError();
             }
             kHData = null;
 
             // Folders ("fol") never go through blob storage. Only a non-empty, non-folder type
             // with blob storage enabled tries the download.
-            if (!string.IsNullOrEmpty(text3) && Operators.CompareString(text3, "fol", false) != 0 && Globals.UseAzureBlobStorage)
+            if (!string.IsNullOrEmpty(sType) && sType != "fol" && Globals.UseAzureBlobStorage)
             {
-                if (string.IsNullOrEmpty(text))
+                if (string.IsNullOrEmpty(sBlobName))
                 {
-                    if (FileExists(text2))
+                    if (FileExists(sFilePath))
                     {
-                        return text2;
+                        return sFilePath;
                     }
 
                     return string.Empty;
                 }
-                bool flag = false;
+                bool bTargetIsFolder = false;
                 try
                 {
                     // sTarget may name a folder or a file. A folder keeps the source file name. A
@@ -412,55 +343,53 @@ namespace KHNetworkSecurity
                     // For example, "C:\T\doc.tmp" with "x.pdf" gives "C:\T\doc.pdf".
                     if (Directory.Exists(sTarget))
                     {
-                        flag = true;
+                        bTargetIsFolder = true;
                     }
                 }
-                catch (Exception ex7)
+                catch (Exception)
                 {
-                    ProjectData.SetProjectError(ex7);
-                    ProjectData.ClearProjectError();
                 }
                 // A failed download is not returned as an error. Control falls through to the
                 // network file checks below.
-                if (!flag)
+                if (!bTargetIsFolder)
                 {
                     if (isVersion)
                     {
-                        if (AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientVersionsFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2)).ErrorCode == 0)
+                        if (AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath)).ErrorCode == 0)
                         {
-                            return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2));
+                            return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath));
                         }
                     }
                     else
                     {
-                        if (AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2)).ErrorCode == 0)
+                        if (AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath)).ErrorCode == 0)
                         {
-                            return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2));
+                            return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath));
                         }
                     }
                 }
                 else if (isVersion)
                 {
-                    if (AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientVersionsFolder, sTarget, Path.GetFileName(text2)).ErrorCode == 0)
+                    if (AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, sTarget, Path.GetFileName(sFilePath)).ErrorCode == 0)
                     {
-                        return Path.Combine(sTarget, Path.GetFileName(text2));
+                        return Path.Combine(sTarget, Path.GetFileName(sFilePath));
                     }
                 }
                 else
                 {
-                    if (AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientFolder, sTarget, Path.GetFileName(text2)).ErrorCode == 0)
+                    if (AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientFolder, sTarget, Path.GetFileName(sFilePath)).ErrorCode == 0)
                     {
-                        return Path.Combine(sTarget, Path.GetFileName(text2));
+                        return Path.Combine(sTarget, Path.GetFileName(sFilePath));
                     }
                 }
             }
-            if (!string.IsNullOrEmpty(text3))
+            if (!string.IsNullOrEmpty(sType))
             {
                 // For documents, a missing network file ends with an empty string before any
                 // upload is tried.
-                if (Operators.CompareString(text3, "fol", false) != 0)
+                if (sType != "fol")
                 {
-                    if (!FileExists(text2))
+                    if (!FileExists(sFilePath))
                     {
                         return string.Empty;
                     }
@@ -468,9 +397,9 @@ namespace KHNetworkSecurity
                 else
                 {
                     // Folders are returned as the network path itself, never copied.
-                    if (DirectoryExists(text2))
+                    if (DirectoryExists(sFilePath))
                     {
-                        return text2;
+                        return sFilePath;
                     }
 
                     return string.Empty;
@@ -485,48 +414,46 @@ namespace KHNetworkSecurity
                 {
                     // This repeats the type check, because rows with no type also reach this
                     // block.
-                    if (!string.IsNullOrEmpty(text3) && Operators.CompareString(text3, "fol", false) != 0)
+                    if (!string.IsNullOrEmpty(sType) && sType != "fol")
                     {
                         AzureResult azureResult;
                         if (isVersion)
                         {
-                            azureResult = AzureFunctions.UploadDocumentToAzure(text2, text, Globals.AzureBlobStorageClientVersionsFolder);
+                            azureResult = AzureFunctions.UploadDocumentToAzure(sFilePath, sBlobName, Globals.AzureBlobStorageClientVersionsFolder);
                         }
                         else
                         {
-                            azureResult = AzureFunctions.UploadDocumentToAzure(text2, text, Globals.AzureBlobStorageClientFolder);
+                            azureResult = AzureFunctions.UploadDocumentToAzure(sFilePath, sBlobName, Globals.AzureBlobStorageClientFolder);
                         }
                         if (azureResult.ErrorCode == 0)
                         {
-                            bool flag2 = false;
+                            bool bTargetIsFolder = false;
                             try
                             {
                                 if (Directory.Exists(sTarget))
                                 {
-                                    flag2 = true;
+                                    bTargetIsFolder = true;
                                 }
                             }
-                            catch (Exception ex10)
+                            catch (Exception)
                             {
-                                ProjectData.SetProjectError(ex10);
-                                ProjectData.ClearProjectError();
                             }
-                            if (!flag2)
+                            if (!bTargetIsFolder)
                             {
                                 if (isVersion)
                                 {
-                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientVersionsFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2));
+                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath));
                                     if (azureResult.ErrorCode == 0)
                                     {
-                                        return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2));
+                                        return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath));
                                     }
                                 }
                                 else
                                 {
-                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2));
+                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientFolder, Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath));
                                     if (azureResult.ErrorCode == 0)
                                     {
-                                        return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(text2));
+                                        return Path.Combine(Path.GetDirectoryName(sTarget), Path.GetFileNameWithoutExtension(sTarget) + Path.GetExtension(sFilePath));
                                     }
                                 }
                             }
@@ -534,34 +461,32 @@ namespace KHNetworkSecurity
                             {
                                 if (isVersion)
                                 {
-                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientVersionsFolder, sTarget, Path.GetFileName(text2));
+                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientVersionsFolder, sTarget, Path.GetFileName(sFilePath));
                                     if (azureResult.ErrorCode == 0)
                                     {
-                                        return Path.Combine(sTarget, Path.GetFileName(text2));
+                                        return Path.Combine(sTarget, Path.GetFileName(sFilePath));
                                     }
                                 }
                                 else
                                 {
-                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(text, Globals.AzureBlobStorageClientFolder, sTarget, Path.GetFileName(text2));
+                                    azureResult = AzureFunctions.DownloadDocumentFromAzureIfNewer(sBlobName, Globals.AzureBlobStorageClientFolder, sTarget, Path.GetFileName(sFilePath));
                                     if (azureResult.ErrorCode == 0)
                                     {
-                                        return Path.Combine(sTarget, Path.GetFileName(text2));
+                                        return Path.Combine(sTarget, Path.GetFileName(sFilePath));
                                     }
                                 }
                             }
                         }
                     }
                 }
-                catch (Exception ex11)
+                catch (Exception)
                 {
                     // Upload or download exceptions are swallowed, and the code falls back to the
                     // secured local copy.
-                    ProjectData.SetProjectError(ex11);
-                    ProjectData.ClearProjectError();
                 }
             }
             // This uses the silent overload, so no events are raised on failure here.
-            return FileGetLocal(text2);
+            return FileGetLocal(sFilePath);
         }
 
         /// <summary>
@@ -572,18 +497,16 @@ namespace KHNetworkSecurity
         /// </summary>
         public static string FileGetLocal(string sFile)
         {
-            string FileName = null;
+            string sUserName = null;
             try
             {
                 // The name is captured before impersonation, so the final grant goes to the
                 // calling user and not the security account.
-                FileName = WindowsIdentity.GetCurrent().Name;
+                sUserName = WindowsIdentity.GetCurrent().Name;
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                FileName = string.Empty;
-                ProjectData.ClearProjectError();
+                sUserName = string.Empty;
             }
             try
             {
@@ -596,68 +519,55 @@ namespace KHNetworkSecurity
                     return sFile;
                 }
             }
-            catch (Exception ex2)
+            catch (Exception ex)
             {
-                ProjectData.SetProjectError(ex2);
-                Exception ex3 = ex2;
-                LogHandledErrorEventHandler logErrorEventHandler = LogHandledErrorEvent;
-                if (logErrorEventHandler != null)
-                {
-                    logErrorEventHandler(ex3);
-                }
-                ProjectData.ClearProjectError();
+                LogHandledErrorEvent?.Invoke(ex);
                 return string.Empty;
             }
-            string text = LocalPath;
+            string sLocalPath = LocalPath;
             try
             {
-                if (!DirectoryExists(text))
+                if (!DirectoryExists(sLocalPath))
                 {
-                    DirectoryCreate(text);
+                    DirectoryCreate(sLocalPath);
                 }
             }
-            catch (Exception ex4)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex4);
-                Exception ex5 = ex4;
-                ProjectData.ClearProjectError();
                 return string.Empty;
             }
-            if (!DirectoryExists(text))
+            if (!DirectoryExists(sLocalPath))
             {
                 return string.Empty;
             }
             // The root must be accessible before the tick-named subfolder is created inside it.
-            DirectorySetAccessToCDUser(text);
+            DirectorySetAccessToCDUser(sLocalPath);
             ImpersonationClass impersonationClass = null;
             // The folder name comes from the clock tick count. Calls in the same tick reuse the
             // existing folder.
-            text = Path.Combine(text, "Local" + DateTime.Now.Ticks.ToString());
+            sLocalPath = Path.Combine(sLocalPath, "Local" + DateTime.Now.Ticks.ToString());
             try
             {
-                if (!DirectoryExists(text))
+                if (!DirectoryExists(sLocalPath))
                 {
-                    DirectoryCreate(text);
+                    DirectoryCreate(sLocalPath);
                 }
             }
-            catch (Exception ex6)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex6);
-                Exception ex7 = ex6;
-                ProjectData.ClearProjectError();
                 return string.Empty;
             }
-            if (!DirectoryExists(text))
+            if (!DirectoryExists(sLocalPath))
             {
                 return string.Empty;
             }
             // Access is opened on the subfolder so FileCopy can write there. It is restricted
             // again after the timestamps are set.
-            DirectorySetAccessToCDUser(text);
-            text = Path.Combine(text, Path.GetFileName(sFile));
+            DirectorySetAccessToCDUser(sLocalPath);
+            sLocalPath = Path.Combine(sLocalPath, Path.GetFileName(sFile));
             try
             {
-                FileCopy(sFile, false, text, false, false);
+                FileCopy(sFile, false, sLocalPath, false, false);
 
                 {
                     // Each timestamp is copied independently. A failed read leaves the default
@@ -669,58 +579,46 @@ namespace KHNetworkSecurity
                     {
                         creationTime = FileGetCreationTime(sFile);
                     }
-                    catch (Exception ex8)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex8);
-                        ProjectData.ClearProjectError();
                     }
                     try
                     {
                         lastAccessTime = FileGetLastAccessTime(sFile);
                     }
-                    catch (Exception ex9)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex9);
-                        ProjectData.ClearProjectError();
                     }
                     try
                     {
                         lastWriteTime = FileGetLastWriteTime(sFile);
                     }
-                    catch (Exception ex10)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex10);
-                        ProjectData.ClearProjectError();
                     }
                     try
                     {
-                        FileSetCreationTime(text, creationTime);
+                        FileSetCreationTime(sLocalPath, creationTime);
                     }
-                    catch (Exception ex11)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex11);
-                        ProjectData.ClearProjectError();
                     }
                     try
                     {
-                        FileSetLastAccessTime(text, lastAccessTime);
+                        FileSetLastAccessTime(sLocalPath, lastAccessTime);
                     }
-                    catch (Exception ex12)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex12);
-                        ProjectData.ClearProjectError();
                     }
                     try
                     {
-                        FileSetLastWriteTime(text, lastWriteTime);
+                        FileSetLastWriteTime(sLocalPath, lastWriteTime);
                     }
-                    catch (Exception ex13)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex13);
-                        ProjectData.ClearProjectError();
                     }
                     // The folder is restricted only after all writes to the copy are done.
-                    DirectoryRestrictAccessToCDUser(Path.GetDirectoryName(text));
+                    DirectoryRestrictAccessToCDUser(Path.GetDirectoryName(sLocalPath));
                     // Impersonation is needed to change the ACL on a file inside the
                     // now-restricted folder.
                     impersonationClass = new ImpersonationClass("");
@@ -728,22 +626,18 @@ namespace KHNetworkSecurity
                     {
                         impersonationClass.StartImpersonation(NetworkSecurity.ClientDocumentsSecurityUser, NetworkSecurity.ClientDocumentsSecurityDomain, NetworkSecurity.ClientDocumentsSecurityPassword);
                     }
-                    catch (Exception ex14)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex14);
-                        ProjectData.ClearProjectError();
                     }
                     FileInfo fileInfo = null;
                     FileSecurity fileSecurity = null;
-                    fileInfo = new FileInfo(text);
+                    fileInfo = new FileInfo(sLocalPath);
                     try
                     {
                         fileSecurity = fileInfo.GetAccessControl();
                     }
-                    catch (Exception ex15)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex15);
-                        ProjectData.ClearProjectError();
                     }
                     // When the ACL cannot be read, the code falls back to an empty FileSecurity.
                     if (fileSecurity == null)
@@ -751,33 +645,28 @@ namespace KHNetworkSecurity
                         fileSecurity = new FileSecurity();
                     }
                     // This grants the calling user full control of the copy itself.
-                    fileSecurity.AddAccessRule(new FileSystemAccessRule(FileName, FileSystemRights.FullControl, AccessControlType.Allow));
+                    fileSecurity.AddAccessRule(new FileSystemAccessRule(sUserName, FileSystemRights.FullControl, AccessControlType.Allow));
                     fileInfo.SetAccessControl(fileSecurity);
                     try
                     {
                         impersonationClass.Dispose();
                     }
-                    catch (Exception ex16)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex16);
-                        ProjectData.ClearProjectError();
                     }
                 }
             }
-            catch (Exception ex17)
+            catch (Exception)
             {
                 impersonationClass?.Dispose();
-                ProjectData.SetProjectError(ex17);
-                Exception ex18 = ex17;
-                ProjectData.ClearProjectError();
                 return string.Empty;
             }
             // This catches a copy that raised no exception but did not produce a file.
-            if (!FileExists(text))
+            if (!FileExists(sLocalPath))
             {
                 return string.Empty;
             }
-            return text;
+            return sLocalPath;
         }
         #endregion
 
@@ -807,10 +696,8 @@ namespace KHNetworkSecurity
             {
                 kHData = GetKHD();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
             }
             if (kHData != null)
             {
@@ -826,19 +713,15 @@ namespace KHNetworkSecurity
                     {
                         kHData.CloseConnection();
                     }
-                    catch (Exception ex2)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex2);
-                        ProjectData.ClearProjectError();
                     }
                     try
                     {
                         kHData.Dispose();
                     }
-                    catch (Exception ex3)
+                    catch (Exception)
                     {
-                        ProjectData.SetProjectError(ex3);
-                        ProjectData.ClearProjectError();
                     }
                 }
                 kHData = null;

@@ -20,8 +20,8 @@ namespace KHNetworkSecurity
         {
             KHData khd = null;
             DataSet ds = null;
-            OleDbParameter sfile;
-            OleDbParameter[] oledbparmsckec;
+            OleDbParameter homeidentifier;
+            OleDbParameter[] oledbparmscheckout;
             try
             {
                 // A non-zero track reference that no longer matches an existing file returns null,
@@ -42,12 +42,12 @@ namespace KHNetworkSecurity
                     }
                     catch { }
                     ds = null;
-                    sfile = new OleDbParameter("HomeIdentifier", OleDbType.VarChar, 500) { Value = sFile };
-                    oledbparmsckec = new OleDbParameter[] { sfile };
+                    homeidentifier = new OleDbParameter("HomeIdentifier", OleDbType.VarChar, 500) { Value = sFile };
+                    oledbparmscheckout = new OleDbParameter[] { homeidentifier };
                     npTrackReference = 0;
                     npCurrentVersion = 0;
                     try
-                    { ds = khd.FillDataSet("[dbo].[ky_NETSPGetDocumentTrackreference]", oledbparmsckec, true); }
+                    { ds = khd.FillDataSet("[dbo].[ky_NETSPGetDocumentTrackreference]", oledbparmscheckout, true); }
                     catch { }
                     if (ds != null)
                     {
@@ -91,8 +91,8 @@ namespace KHNetworkSecurity
                 }
                 catch { }
                 ds = null;
-                sfile = new OleDbParameter("HomeIdentifier", OleDbType.VarChar, 500) { Value = sFile };
-                oledbparmsckec = new OleDbParameter[] { sfile };
+                homeidentifier = new OleDbParameter("HomeIdentifier", OleDbType.VarChar, 500) { Value = sFile };
+                oledbparmscheckout = new OleDbParameter[] { homeidentifier };
 
                 npTrackReference = 0;
                 npCurrentVersion = 0;
@@ -100,7 +100,7 @@ namespace KHNetworkSecurity
                 {
                     if (khd != null)
                     {
-                        ds = khd.FillDataSet("[dbo].[ky_NETSPGetDocumentTrackreference]", oledbparmsckec, true);
+                        ds = khd.FillDataSet("[dbo].[ky_NETSPGetDocumentTrackreference]", oledbparmscheckout, true);
                     }
                 }
                 catch { }
@@ -138,12 +138,12 @@ namespace KHNetworkSecurity
             try
             {
                 trackref = new OleDbParameter("TrackReference", OleDbType.Integer) { Value = 0 };
-                sfile = new OleDbParameter("HomeIdentifier", OleDbType.VarChar, 500) { Value = sFile };
+                homeidentifier = new OleDbParameter("HomeIdentifier", OleDbType.VarChar, 500) { Value = sFile };
                 handler = new OleDbParameter("Handler", OleDbType.VarChar, 10) { Value = sCurrentHandler };
                 // The network file's write time is sent with the checkout so later comparisons can
                 // tell whether a recorded checkout matches this version of the file.
                 lastwritetime = new OleDbParameter("LastWriteTime", OleDbType.Date) { Value = FileGetLastWriteTime(sFile) };
-                oledbparmsckec = new OleDbParameter[] { trackref, sfile, handler, lastwritetime };
+                oledbparmscheckout = new OleDbParameter[] { trackref, homeidentifier, handler, lastwritetime };
             }
             catch (Exception ex)
             {
@@ -165,7 +165,7 @@ namespace KHNetworkSecurity
                 }
                 if (khd != null)
                 {
-                    ds = khd.FillDataSet("[dbo].[ky_NETSPCheckoutDocument]", oledbparmsckec, true);
+                    ds = khd.FillDataSet("[dbo].[ky_NETSPCheckoutDocument]", oledbparmscheckout, true);
                 }
             }
             catch { }
