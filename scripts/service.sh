@@ -13,10 +13,10 @@ export MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$RUN/eventlog"
 
 case "${1:-}" in
 start)
-    log=$(dotnet build 001_KHBlobUploaderService/src/KHBlobUploaderService.vbproj -v q -nologo) || { echo "$log" >&2; exit 1; }
+    log=$(dotnet build KHBlobUploaderService/src/KHBlobUploaderService.vbproj -v q -nologo) || { echo "$log" >&2; exit 1; }
     log=$(dotnet build 005_KHBlobUploader/src/KHBlobUploader.vbproj -v q -nologo) || { echo "$log" >&2; exit 1; }
     mkdir -p "$RUN/service" "$RUN/share"
-    cp -r 005_KHBlobUploader/src/bin/Debug/net48/. 001_KHBlobUploaderService/src/bin/Debug/net48/. "$RUN/service/"
+    cp -r 005_KHBlobUploader/src/bin/Debug/net48/. KHBlobUploaderService/src/bin/Debug/net48/. "$RUN/service/"
     scripts/services.sh start
     if ! su postgres -c "psql -p ${KH_PG_PORT:-5499} -lqt" | cut -d'|' -f1 | grep -qw evlavel; then
         scripts/services.sh createdb evlavel
