@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Starts or stops the service (part 001) as its users run it here, under mono-service.
+# Starts or stops the service (KHBlobUploaderService) as its users run it here, under mono-service.
 #   scripts/service.sh start   builds, puts KHBlobUploaderService.exe and KHBlobUploader.exe in one
 #                              folder (.run/service), starts the stand-ins, makes the database
 #                              "evlavel" (once) with the network folder .run/share, registers the
@@ -14,9 +14,9 @@ export MONO_IOMAP=all MONO_EVENTLOG_TYPE="local:$RUN/eventlog"
 case "${1:-}" in
 start)
     log=$(dotnet build KHBlobUploaderService/src/KHBlobUploaderService.vbproj -v q -nologo) || { echo "$log" >&2; exit 1; }
-    log=$(dotnet build 005_KHBlobUploader/src/KHBlobUploader.vbproj -v q -nologo) || { echo "$log" >&2; exit 1; }
+    log=$(dotnet build KHBlobUploader/src/KHBlobUploader.vbproj -v q -nologo) || { echo "$log" >&2; exit 1; }
     mkdir -p "$RUN/service" "$RUN/share"
-    cp -r 005_KHBlobUploader/src/bin/Debug/net48/. KHBlobUploaderService/src/bin/Debug/net48/. "$RUN/service/"
+    cp -r KHBlobUploader/src/bin/Debug/net48/. KHBlobUploaderService/src/bin/Debug/net48/. "$RUN/service/"
     scripts/services.sh start
     if ! su postgres -c "psql -p ${KH_PG_PORT:-5499} -lqt" | cut -d'|' -f1 | grep -qw evlavel; then
         scripts/services.sh createdb evlavel
