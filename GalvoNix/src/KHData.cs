@@ -176,11 +176,7 @@ namespace GalvoNix
 						if (!string.IsNullOrEmpty(msAzureMaster))
 						{
 							string sConnectionProvider = GetSQLConnectionProvider();
-							AzureAuthenticationEventHandler azureAuthenticationEvent = AzureAuthenticationEvent;
-							if (azureAuthenticationEvent != null)
-							{
-								azureAuthenticationEvent(msAzureMaster, sConnectionProvider, ref sAzureServer, ref sAzurePort, ref sAzureDBName, ref sAzureDBUserName, ref sAzureDBUserPwd, ref sAzureEmailAddress);
-							}
+							AzureAuthenticationEvent?.Invoke(msAzureMaster, sConnectionProvider, ref sAzureServer, ref sAzurePort, ref sAzureDBName, ref sAzureDBUserName, ref sAzureDBUserPwd, ref sAzureEmailAddress);
 							if (!string.IsNullOrEmpty(sAzureServer))
 							{
 								msAzureServer = sAzureServer;
@@ -204,11 +200,7 @@ namespace GalvoNix
 								{
 									msAzureEmailAddress = sAzureEmailAddress;
 								}
-								AzureHandlerEventHandler azureHandlerEvent = AzureHandlerEvent;
-								if (azureHandlerEvent != null)
-								{
-									azureHandlerEvent(sAzureEmailAddress, ref sAzureHandler);
-								}
+								AzureHandlerEvent?.Invoke(sAzureEmailAddress, ref sAzureHandler);
 								if (!string.IsNullOrEmpty(sAzureHandler))
 								{
 									msAzureHandler = sAzureHandler;
